@@ -1,0 +1,392 @@
+Imports System.IO
+
+Friend NotInheritable Class VDFUtils
+
+#Region " Constants "
+
+    Friend Const CLASSNAME As String = "CalrevelConfigUtility."
+    Friend Const THIS_APP_NAME As String = "CalrevelConfigUtility"
+
+#End Region
+
+#Region " Constructors "
+
+    ''' <summary>
+    ''' No instance methods.
+    ''' </summary>
+    Private Sub New()
+    End Sub
+
+#End Region
+
+#Region " Methods Encrypt "
+
+    Friend Shared Function Encrypt(ByVal sourceData As String) As String
+
+        Dim encryptData As String = "CalrevelConfig"
+        Dim destString As String = Space(Len(sourceData))
+        Dim index As Integer
+
+        ' Check string lengths, return zero for empty strings.
+        ' NOTE: Do not convert the lengths to integers externally, as it
+        '       defeats the purpose of the validation.
+        If Len(destString) = 0 Then
+            Return ""
+        End If
+
+        ' Very crude, but will do for now
+        For i As Integer = 1 To Len(destString)
+
+            ' Cycle the index across the length of the encryption string,
+            index = index + 1
+
+            If index > Len(encryptData) Then
+                index = 1
+            End If
+
+            ' The MID function substitutes characters into the string, 
+            ' returning a different character based on a combination of 
+            ' the encryption string and the string to be encrypted.
+            Mid(destString, i, 1) = Chr(Asc(Mid(sourceData, i, 1)) Xor Asc(Mid(encryptData, index, 1)))
+
+        Next i
+
+        Return destString
+
+    End Function
+
+#End Region
+
+#Region " Methods Decrypt "
+
+    Friend Shared Function Decrypt(ByVal encryptedData As String) As String
+
+        ' Decrypt and encrypt are the same in ASCII
+        Return Encrypt(encryptedData)
+
+    End Function
+
+    Friend Shared Function DecryptH(ByVal encryptedData As String) As String
+
+        Dim tempString As String
+        Dim tempStringH As String
+        Dim Sdecrypt As String
+        Dim Is_ As Integer
+
+        tempString = ""
+        tempStringH = ""
+        Is_ = 0
+        Sdecrypt = ""
+
+        If Len(encryptedData) > 1 Then
+            Is_ = 1
+            Do
+                tempStringH = "&H" & Mid(encryptedData, Is_, 2).TrimEnd({})
+                tempString = tempString & Chr(CInt(tempStringH))
+                Is_ = Is_ + 2
+            Loop While Is_ < Len(encryptedData)
+
+        End If
+
+        Sdecrypt = Decrypt(tempString)
+
+        Return Sdecrypt
+
+    End Function
+
+#End Region
+
+#Region " Methods Encrypt Hex "
+
+    Friend Shared Function EncryptH(ByVal encryptedData As String) As String
+
+        Dim tempString As String = Encrypt(encryptedData)
+        Dim returnValue As String = Space(Len(tempString) * 2)
+        Dim j As Integer = 1
+        Dim i As Integer
+
+        For i = 1 To Len(tempString)
+            ' Convert to Hex
+            Mid(returnValue, j, 2) = Hex(Asc(Mid(tempString, i, 1)))
+            j = j + 2
+        Next i
+
+        Return returnValue
+
+    End Function
+
+#End Region
+
+#Region " Methods VDFUtils "
+
+    ''' <summary>
+    ''' The user may provide a VDF override file in the path where the executable is located.
+    ''' </summary>
+    ''' <returns>The overridden file name.</returns>
+    ''' <remarks>It checks to see if there's an {AppName}.vdf file.  If not, it
+    ''' checks to see if there's a CALREVEL.vdf file.  If not, it returns a zero
+    ''' length string.</remarks>
+    Friend Shared Function GetOverrideVDFName(ByVal filePath As String, ByVal appName As String) As String
+
+        Dim result As String
+        Dim foundFile As String
+
+        ' Everything is in the EXE path (app-specific ini files).
+        foundFile = appName & ".vdf"
+
+        result = IOUtils.AppendFolderSeparator(filePath) & foundFile
+
+        Try
+            If System.IO.File.Exists(result) = False Then
+
+                foundFile = "CALREVEL.vdf"
+                result = IOUtils.AppendFolderSeparator(filePath) & foundFile
+
+                If System.IO.File.Exists(result) = False Then
+                    foundFile = ""
+                End If
+            End If
+        Catch ex As Exception
+            foundFile = ""
+        End Try
+
+        Return foundFile
+
+    End Function
+
+    ''' <summary>
+    ''' Given a string containing dataserver information, this function
+    ''' disassociates each parameter.
+    ''' </summary>
+    ''' <param name="inputData">The input string.</param>
+    ''' <param name="dbServer">The database server.</param>
+    ''' <param name="dbPassword">The database password.</param>
+    ''' <param name="dbName">The database name.</param>
+    ''' <param name="dbUser">The database user.</param>
+    ''' <param name="dbProvider">The database provider.
+    ''' </param>
+    Friend Shared Function ParseDBOutput(ByVal inputData As String, _
+                                         ByRef dbServer As String, _
+                                         ByRef dbPassword As String, _
+                                         ByRef dbName As String, _
+                                         ByRef dbUser As String, _
+                                         ByRef dbProvider As String, _
+      ByRef integratedSecurity As Boolean) As Boolean
+
+        ' Check string lengths, return zero for empty strings.
+        ' NOTE: Do not convert the lengths to integers externally, as it
+        '       defeats the purpose of the validation.
+        If Len(inputData) < 2 Then
+            Return False
+        End If
+
+        Dim tempData, Left, Ltrm, Rtrm As String
+        Dim xis, eqpos As Integer
+
+        Left = Microsoft.VisualBasic.Left(inputData, 1)
+        tempData = Mid(inputData, 2)
+
+        xis = InStr(1, tempData, Left)
+        eqpos = InStr(1, tempData, "=")
+
+        Do
+
+            If eqpos > 0 Then
+                Ltrm = Mid(tempData, 1, eqpos - 1)
+                Rtrm = Mid(tempData, eqpos + 1, xis - eqpos - 1)
+
+                Select Case Ltrm
+
+                    Case "S"
+                        dbServer = Rtrm
+
+                    Case "P"
+                        dbPassword = Rtrm
+
+                    Case "D"
+                        dbName = Rtrm
+
+                    Case "U"
+                        dbUser = Rtrm
+
+                    Case "R"
+                        dbProvider = Rtrm
+
+                    Case "I"
+                        integratedSecurity = (Rtrm = "Y")
+
+                End Select
+            End If
+            tempData = Mid(tempData, xis + 1)
+            xis = InStr(1, tempData, Left)
+            eqpos = InStr(1, tempData, "=")
+        Loop While xis > 0
+
+        Return True
+
+    End Function
+
+    Friend Shared Function WrapConfigData(ByVal dbServer As String, ByVal dbName As String, _
+                                          ByVal dbUser As String, ByVal dbPassword As String, ByVal integratedSecurity As Boolean) As String
+
+        Dim destString As String = "|"
+
+        destString &= "S=" & dbServer & "|"
+        destString &= "D=" & dbName & "|"
+        destString &= "R=SQLOLEDB|"
+        destString &= "U=" & dbUser & "|"
+        destString &= "P=" & dbPassword & "|"
+        destString &= "I=" & IIf(integratedSecurity, "Y", "N") & "|"
+
+        Return destString
+    End Function
+
+    Friend Shared Function WriteConfig(ByVal appName As String, ByVal inputData As String, ByVal overrideFile As String) As Boolean
+
+        Dim tempData, Left As String
+        Dim xis, eqpos As Integer
+
+        Dim binR As BinaryWriter = Nothing
+        Dim data As ConfigInfo
+        Dim vdfName As String = String.Empty
+
+        Try
+
+            ' Check string lengths, return zero for empty strings.
+            If Len(inputData) < 2 Then
+                Return False
+            End If
+
+            Left = Microsoft.VisualBasic.Left(inputData, 1)
+            tempData = Mid(inputData, 2)
+
+            xis = InStr(1, tempData, Left)
+            eqpos = InStr(1, tempData, "=")
+
+            ' [BUG 3627] We need to override the filename and see if the file exists in case of multi-language settings.
+            If overrideFile = "" Then
+                Return False
+            End If
+
+            vdfName = overrideFile
+
+            If System.IO.File.Exists(vdfName) = False Then
+                If IOUtils.CreateFileSafe(vdfName) = False Then
+                    Return False
+                End If
+            Else
+                Dim fs As FileStream
+                fs = New FileStream(vdfName, FileMode.Truncate, IO.FileAccess.ReadWrite, FileShare.None)
+                fs.Close()
+            End If
+
+            binR = New BinaryWriter(IO.File.Open(vdfName, FileMode.OpenOrCreate, IO.FileAccess.Write, IO.FileShare.Read))
+
+            ' Now, load data from string to memory structure
+            Do
+
+                If eqpos > 0 Then
+
+                    Dim dName, dValue As String
+
+                    dName = Mid(tempData, 1, eqpos - 1)
+                    dValue = Mid(tempData, eqpos + 1, xis - eqpos - 1)
+
+                    data = Nothing
+
+                    data.Name = Encrypt(dName)
+                    data.Value = Encrypt(dValue)
+
+                    binR.Write(CShort(data.Name.Length))
+                    binR.Write(data.Name.ToCharArray)
+                    binR.Write(CShort(data.Value.Length))
+                    binR.Write(data.Value.ToCharArray)
+
+                End If
+
+                tempData = Mid(tempData, xis + 1)
+                xis = InStr(1, tempData, Left)
+                eqpos = InStr(1, tempData, "=")
+
+            Loop While xis > 0
+
+            Return True
+
+        Finally
+            If binR IsNot Nothing Then
+                binR.Flush()
+                binR.Close()
+            End If
+        End Try
+
+    End Function
+
+    Friend Shared Function ReadConfig(ByVal configFile As String, ByRef output As String) As Boolean
+
+        Dim binR As BinaryReader = Nothing
+        Dim data As New ConfigInfo
+        Dim size As Short
+
+        ' Clean buffer for each iteration
+        output = ""
+
+        Try
+            ReadConfig = False
+
+            If IO.File.Exists(configFile) = False Then
+                ReadConfig = False
+                Exit Function
+            End If
+
+            binR = New BinaryReader(IO.File.Open(configFile, FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite))
+
+            ' We  loop until the bin pointer reacher the max length.
+            Do While binR.BaseStream.Position < binR.BaseStream.Length
+
+                ' Read the first size
+                size = binR.ReadInt16()
+                data.Name = New String(binR.ReadChars(size))
+
+                ' Read the data size
+                size = binR.ReadInt16()
+                data.Value = New String(binR.ReadChars(size))
+
+                If Len(output) = 0 Then output = "|"
+
+                If data.Name <> "" Then
+                    output &= (Decrypt(data.Name) & "=" & Decrypt(data.Value) & "|")
+                End If
+
+            Loop
+
+            ReadConfig = True
+
+        Catch
+            ReadConfig = False
+
+        Finally
+            If (binR IsNot Nothing) Then
+                binR.Close()
+            End If
+
+        End Try
+
+    End Function
+
+    Friend Shared Function IsLocalConfigRefreshRequired(ByVal localFilePath As String, ByVal localConfigData As String) As Boolean
+
+        Dim now As DateTime = DateTime.Now
+
+        If (File.Exists(localFilePath) = False) OrElse (localConfigData = "") Then
+            Return True
+        ElseIf (File.GetLastWriteTime(localFilePath) <= now.AddHours(-24)) Then
+            Return True
+        End If
+
+        Return False
+
+    End Function
+
+#End Region
+
+End Class
