@@ -182,7 +182,7 @@ Partial Public Class DCEngine
 		Return converted
 	End Function
 
-    Private Function IDcEngine_ExecSp(ByVal storedProcedureName As String, ByRef parameters As IEnumerable(Of DCProcedureParam), ByRef returnValue As Integer) As Boolean Implements IDcEngine.ExecSp
+    Private Function ExecSp_Impl(ByVal storedProcedureName As String, ByRef parameters As IEnumerable(Of DCProcedureParam), ByRef returnValue As Integer) As Boolean Implements IDcEngine.ExecSp
         Dim i As Integer = 0
         Dim strParam As String = ""
 
@@ -289,7 +289,7 @@ Partial Public Class DCEngine
         Return GetList_Impl(sqlStatement, dataList, Nothing)
     End Function
 
-    Private Function IDcEngine_GetList(ByVal sqlStatement As String, ByRef dataList As IDcList, cacheProfile As Caching.CacheProfile) As Boolean Implements IDcEngine.GetList
+    Private Function GetList_Impl(ByVal sqlStatement As String, ByRef dataList As IDcList, cacheProfile As Caching.CacheProfile) As Boolean Implements IDcEngine.GetList
         Dim resultSet As DataSet
         Dim cdrCollection As DCList
 
@@ -386,7 +386,7 @@ Partial Public Class DCEngine
         Return GetList_Impl(parameterisedQuery, dataList, Nothing)
     End Function
 
-    Private Function IDcEngine_GetList(parameterisedQuery As DCParameterisedQuery, ByRef dataList As IDcList, cacheProfile As Caching.CacheProfile) As Boolean Implements IDcEngine.GetList
+    Private Function GetList_Impl(parameterisedQuery As DCParameterisedQuery, ByRef dataList As IDcList, cacheProfile As Caching.CacheProfile) As Boolean Implements IDcEngine.GetList
         Dim resultList As DCList = Nothing
         Dim nonParameterisedSql As String
 

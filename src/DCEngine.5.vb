@@ -10,7 +10,6 @@ Imports Calrevel.Data.Provider
 Partial Public Class DCEngine
     Implements IDcEngine, IDisposable, ICloneable
 
-    Private Const INI_NAME As String = "mimeTo"
 
     ''' <summary>
     ''' Exec SQL specific variables...
@@ -109,7 +108,7 @@ Partial Public Class DCEngine
 
                 ' ConnectionTimeout is in seconds and is converted to milliseconds here, so 15
                 ' becomes 15000.
-                If Not PerformOperationWithTimeout(m_ConnectionInfo.ConnectionTimeout * 1000, AddressOf OpenCNN) Then
+                If Not PerformOperationWithTimeout(m_ConnectionInfo.ConnectionTimeout * 1000, New ThreadStart(AddressOf OpenCNN)) Then
                     Throw New ConnectionTimeoutException
                 End If
 

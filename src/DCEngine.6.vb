@@ -4,7 +4,7 @@ Imports Calrevel.Data.Provider
 Partial Public Class DCEngine
     Implements IDcEngine, IDisposable, ICloneable
 
-    Public Function ExecSPSetNextParam(ByVal ParamDirection As String, ByVal ParamValue As Object) As Boolean
+    Public Overloads Function ExecSPSetNextParam(ByVal ParamDirection As String, ByVal ParamValue As Object) As Boolean
 
         ' Tracing costs a ToString per value, so it runs only when enabled. A null value is logged
         ' as the text "Nothing".

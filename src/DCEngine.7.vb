@@ -169,6 +169,13 @@ Partial Public Class DCEngine
 
     End Function
 
+    ''' <summary>
+    ''' Opens m_sqlCNN; OpenConnection runs it through PerformOperationWithTimeout.
+    ''' </summary>
+    Private Sub OpenCNN()
+        m_sqlCNN.Open()
+    End Sub
+
     Private Function PerformOperationWithTimeout(timeoutMilliseconds As Integer, operation As [Delegate]) As Boolean
         Dim anExceptionOccured As Exception
         Dim operationExecuted As Boolean = False
@@ -373,7 +380,7 @@ Partial Public Class DCEngine
     ''' <returns>TRUE - Resultset opened
     ''' FALSE - No data or SQL error - check the associated ErrorLog</returns>
     Public Function GetList(SQLStatement As String, ByRef DataList As DCList) As Boolean
-        Return GetList_Impl(SQLStatement, DataList)
+        Return GetList_Impl(SQLStatement, DataList, Nothing)
     End Function
 
     ''' <summary>
