@@ -1,0 +1,65 @@
+''' <summary>
+''' Settings in INI files through Config and the config provider it picks, which reach the
+''' kernel32 stand-in.
+''' </summary>
+Public Class ConfigIniTests
+    Implements IDisposable
+
+    Private ReadOnly m_appName As String = "IniTest" & Guid.NewGuid().ToString("N")
+
+    Private ReadOnly Property IniFile As String
+        Get
+            Return IO.Path.Combine(Config.GetCalrevelConfigPath(), m_appName & ".ini")
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.File.Delete(IniFile)
+    End Sub
+
+    <Fact>
+    Public Sub GetIniSetting_SeedsAMissingKeysDefaultIntoTheFile()
+        Assert.Equal("15", Config.GetIniSetting(m_appName, "Database", "LoginTimeout", "15"))
+        Assert.Contains("LoginTimeout=15", IO.File.ReadAllText(IniFile))
+        Assert.Equal("15", Config.GetIniSetting(m_appName, "Database", "LoginTimeout", "99"))
+    End Sub
+
+    <Fact>
+    Public Sub SetIniSetting_RoundTripsValuesOfAnyLength()
+        Dim longValue As String = New String("x"c, 250) & "end"
+        Config.GetIniSetting(m_appName, "Database", "Driver", "{SQL Server}")
+        Assert.True(Config.SetIniSetting(m_appName, "Database", "Driver", "Other"))
+        Assert.True(Config.SetIniSetting(m_appName, "Paths", "Long", longValue))
+
+        Assert.Equal("Other", Config.GetIniSetting(m_appName, "database", "DRIVER", ""))
+        Assert.Equal(longValue, Config.GetIniSetting(m_appName, "Paths", "Long", ""))
+    End Sub
+
+    <Fact>
+    Public Sub GetIniSection_ListsTheSectionsEntries()
+        Config.GetIniSetting(m_appName, "Switches", "A", "1")
+        Config.GetIniSetting(m_appName, "Other", "X", "0")
+        Config.SetIniSetting(m_appName, "Switches", "B", "2")
+
+        Assert.Equal("A=1" & ChrW(0) & "B=2" & ChrW(0), Config.GetIniSection("Switches", IniFile))
+    End Sub
+
+    <Fact>
+    Public Sub OpenConnection_TakesQueryTimeoutFromVisDBEngineIni()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim closedPort As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+
+        Config.GetIniSetting("visDBEngine", "Database", "QueryTimeout", "30")
+        Assert.True(Config.SetIniSetting("visDBEngine", "Database", "QueryTimeout", "17"))
+        Try
+            Dim engine As New DCEngine With {.ConnectionString = "Server=127.0.0.1," & closedPort & ";Database=none;User Id=u;Password=p;Connect Timeout=1;"}
+            Assert.False(engine.OpenConnection())
+            Assert.Equal(17S, engine.QueryTimeout)
+        Finally
+            Config.SetIniSetting("visDBEngine", "Database", "QueryTimeout", "30")
+        End Try
+    End Sub
+
+End Class
