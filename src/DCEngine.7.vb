@@ -190,8 +190,8 @@ Partial Public Class DCEngine
                     operation.DynamicInvoke()
                     operationExecuted = True
                 Catch x As Exception
-                    ' may be runtime error during communication
-                    anExceptionOccured = x
+                    ' may be runtime error during communication; DynamicInvoke wraps it
+                    anExceptionOccured = If(TypeOf x Is Reflection.TargetInvocationException, x.InnerException, x)
                 End Try
             End Sub)
         Dim workerThread As New Thread(workerStart)
