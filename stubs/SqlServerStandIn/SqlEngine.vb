@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 ''' One session's SQL work on its own SQLite connection: the T-SQL the library sends, turned into
 ''' what SQLite runs, and the answers written as TDS tokens.
 ''' </summary>
-Friend Class SqlEngine
+Partial Friend Class SqlEngine
     Implements IDisposable
 
     Private Const CMD_SELECT As Integer = &HC1
@@ -58,7 +58,7 @@ Friend Class SqlEngine
     ''' write transaction, as they would on SQL Server.
     ''' </summary>
     Friend Shared Sub PrepareDatabase(ByVal settings As StandInSettings)
-        Using db As SqliteConnection = Open(settings), cmd As New SqliteCommand("PRAGMA journal_mode = WAL", db)
+        Using db As SqliteConnection = Open(settings), cmd As New SqliteCommand("PRAGMA journal_mode = WAL; " & ProceduresTable, db)
             cmd.ExecuteNonQuery()
         End Using
     End Sub
@@ -97,6 +97,7 @@ Friend Class SqlEngine
 
     Friend Sub ExecuteBatch(ByVal sql As String, ByVal response As TdsWriter)
         m_cancelled = False
+        m_returnStatus = Nothing
         ' RollbackOpenTransaction's batch, evaluated on this connection's state.
         If Regex.IsMatch(sql.Trim(), "^IF\s+@@TRANCOUNT\s*>\s*0\s+BEGIN\s+ROLLBACK\s+TRAN(SACTION)?\s+SELECT\s+1\s+END\s+ELSE\s+BEGIN\s+SELECT\s+0\s+END$", RegexOptions.IgnoreCase) Then
             Dim rolledBack As Integer = 0
@@ -108,11 +109,16 @@ Friend Class SqlEngine
                         New List(Of Object()) From {New Object() {rolledBack}}, response, TdsWriter.TOKEN_DONE, False)
             Return
         End If
-        RunStatements(SplitStatements(sql), New Dictionary(Of String, Object), response, TdsWriter.TOKEN_DONE)
+        If CreateProcedurePattern.IsMatch(sql) Then
+            RunStatements(New List(Of String) From {sql}, Nothing, response, TdsWriter.TOKEN_DONE)
+        Else
+            RunStatements(SplitStatements(sql), New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase), response, TdsWriter.TOKEN_DONE)
+        End If
     End Sub
 
     Friend Sub ExecuteRpc(ByVal reader As TdsReader, ByVal response As TdsWriter)
         m_cancelled = False
+        m_returnStatus = Nothing
         Do
             Dim nameLength As Integer = reader.UInt16()
             Dim procName As String = ""
@@ -138,19 +144,14 @@ Friend Class SqlEngine
                     named(parameters(i).Name) = parameters(i).Value
                 Next
                 ok = RunStatements(SplitStatements(CStr(parameters(0).Value)), named, response, TdsWriter.TOKEN_DONEINPROC)
+                response.Byte(&H79)
+                response.Int(0)
             Else
                 ok = ExecuteProcedure(procName, parameters, response)
             End If
-            response.Byte(&H79)
-            response.Int(0)
             response.Done(TdsWriter.TOKEN_DONEPROC, If(ok, 0, TdsWriter.DONE_ERROR) Or If(reader.AtEnd, 0, TdsWriter.DONE_MORE), 0, 0)
         Loop Until reader.AtEnd
     End Sub
-
-    Private Function ExecuteProcedure(ByVal procName As String, ByVal parameters As List(Of RpcParam), ByVal response As TdsWriter) As Boolean
-        response.Error(2812, 16, "Could not find stored procedure '" & procName & "'.", m_settings.ServerName, "")
-        Return False
-    End Function
 
     ''' <summary>
     ''' Transaction manager requests: begin (5), commit (7) and rollback (8).
@@ -211,6 +212,7 @@ Friend Class SqlEngine
         If statements.Count = 0 AndAlso doneToken = TdsWriter.TOKEN_DONE Then response.Done(doneToken, 0, 0, 0)
         For i As Integer = 0 To statements.Count - 1
             If m_cancelled Then Return False
+            If m_returnStatus.HasValue Then Exit For
             Dim more As Boolean = i < statements.Count - 1 OrElse doneToken <> TdsWriter.TOKEN_DONE
             If Not RunStatement(statements(i), parameters, response, doneToken, more) Then Return False
         Next
@@ -222,7 +224,15 @@ Friend Class SqlEngine
         Try
             Dim sql As String = Translate(statement.Trim())
             Dim words As String = Regex.Replace(sql.ToUpperInvariant(), "\s+", " ") & " "
-            If Regex.IsMatch(words, "^SET (?!@)") Then
+            If Regex.IsMatch(words, "^CREATE PROC(EDURE)? ") Then
+                CreateProcedure(statement.Trim())
+                response.Done(doneToken, moreFlag, 0, 0)
+            ElseIf Regex.IsMatch(words, "^DROP PROC(EDURE)? ") Then
+                DropProcedure(sql)
+                response.Done(doneToken, moreFlag, 0, 0)
+            ElseIf Regex.IsMatch(words, "^(DECLARE|SET|SELECT|RETURN)\b") AndAlso AssignVariable(sql, parameters) Then
+                response.Done(doneToken, moreFlag, 0, 0)
+            ElseIf Regex.IsMatch(words, "^SET (?!@)") Then
                 response.Done(doneToken, moreFlag, 0, 0)
             ElseIf Regex.IsMatch(words, "^BEGIN TRAN(SACTION)? ") Then
                 BeginTransaction(response)
@@ -238,18 +248,14 @@ Friend Class SqlEngine
             End If
             Return True
         Catch ex As Exception
-            WriteError(ex, response, "")
+            WriteError(ex, response, m_procName)
             response.Done(doneToken, TdsWriter.DONE_ERROR Or If(doneToken = TdsWriter.TOKEN_DONE, 0, TdsWriter.DONE_MORE), 0, 0)
             Return False
         End Try
     End Function
 
     Private Sub RunOnSqlite(ByVal sql As String, ByVal words As String, ByVal parameters As Dictionary(Of String, Object), ByVal response As TdsWriter, ByVal doneToken As Byte, ByVal more As Boolean)
-        Using cmd As New SqliteCommand(sql, m_db)
-            cmd.CommandTimeout = m_settings.LockWaitSeconds
-            For Each p As KeyValuePair(Of String, Object) In parameters
-                cmd.Parameters.Add(New SqliteParameter(p.Key, If(TypeOf p.Value Is Guid, p.Value.ToString(), p.Value)))
-            Next
+        Using cmd As SqliteCommand = NewCommand(sql, parameters)
             Using reader As SqliteDataReader = cmd.ExecuteReader()
                 If reader.FieldCount > 0 Then
                     Dim rows As New List(Of Object())
@@ -277,6 +283,17 @@ Friend Class SqlEngine
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A command on this session's connection with the variables bound as its parameters.
+    ''' </summary>
+    Private Function NewCommand(ByVal sql As String, ByVal variables As Dictionary(Of String, Object)) As SqliteCommand
+        Dim cmd As New SqliteCommand(sql, m_db) With {.CommandTimeout = m_settings.LockWaitSeconds}
+        For Each p As KeyValuePair(Of String, Object) In If(variables, New Dictionary(Of String, Object))
+            cmd.Parameters.Add(New SqliteParameter(p.Key, If(TypeOf p.Value Is Guid, p.Value.ToString(), p.Value)))
+        Next
+        Return cmd
+    End Function
 
     ''' <summary>
     ''' COLMETADATA, a ROW for each row with its values in the column's type, and the statement's
@@ -323,7 +340,7 @@ Friend Class SqlEngine
             column.Type = GetType(Guid)
         Else
             column.Type = GetType(Integer)
-            For Each values As Object() In rows
+            For Each values As Object() In If(rows, New List(Of Object()))
                 Dim v As Object = values(index)
                 If v Is Nothing OrElse IsDBNull(v) Then Continue For
                 If TypeOf v Is Long AndAlso (CLng(v) > Integer.MaxValue OrElse CLng(v) < Integer.MinValue) Then

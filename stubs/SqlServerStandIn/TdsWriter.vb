@@ -112,6 +112,18 @@ Friend Class TdsWriter
         Next
     End Sub
 
+    ''' <summary>An output parameter's value after a procedure call.</summary>
+    Friend Sub ReturnValue(ByVal ordinal As Integer, ByVal name As String, ByVal column As ResultColumn, ByVal v As Object)
+        m_out.Write(CByte(&HAC))
+        m_out.Write(CUShort(ordinal))
+        BVarChar(name)
+        m_out.Write(CByte(1))
+        m_out.Write(0)
+        m_out.Write(CUShort(0))
+        TypeInfo(column)
+        Value(column, v)
+    End Sub
+
     Friend Sub TypeInfo(ByVal column As ResultColumn)
         Select Case Type.GetTypeCode(column.Type)
             Case TypeCode.Int16 : m_out.Write(New Byte() {&H26, 2})
