@@ -219,10 +219,10 @@ Partial Public Class DCEngine
         If m_ConnectionInfo.UseProvider Then
             ' Provider access code
             If m_intExecSPParam - 1 > m_intExecSPNumRHSParams Then
-                m_logError.Add(ERR_SOURCE, NameOf(ExecSPGetNextOutParam), 0, "Procedure: " & m_sqlCMD.CommandText & ". Current Param: " & CStr(m_intExecSPParam) & ". No more OUT params found. Expected Param count: " & CStr(m_intExecSPNumRHSParams))
+                m_logError.Add(ERR_SOURCE, NameOf(ExecSPGetNextOutParam), 0, "Procedure: " & m_strExecSPName & ". Current Param: " & CStr(m_intExecSPParam) & ". No more OUT params found. Expected Param count: " & CStr(m_intExecSPNumRHSParams))
                 Return Nothing
             ElseIf m_intExecSPParam - 1 > m_strExecSPReturnParams.GetUpperBound(0) Then
-                m_logError.Add(ERR_SOURCE, NameOf(ExecSPGetNextOutParam), 0, "Procedure: " & m_sqlCMD.CommandText & ". Current Param: " & CStr(m_intExecSPParam) & ". No more OUT params found. Expected Param count: " & CStr(m_intExecSPNumRHSParams))
+                m_logError.Add(ERR_SOURCE, NameOf(ExecSPGetNextOutParam), 0, "Procedure: " & m_strExecSPName & ". Current Param: " & CStr(m_intExecSPParam) & ". No more OUT params found. Expected Param count: " & CStr(m_intExecSPNumRHSParams))
                 Return Nothing
             Else
                 Return m_strExecSPReturnParams(m_intExecSPParam - 1)

@@ -6,10 +6,13 @@ Namespace Provider
         End Sub
 
         ''' <summary>
-        ''' Returns Nothing, with the reason in errMsg, when no provider can be created.
+        ''' The web service and the Storm provider both reach the data service through a
+        ''' DataServiceProvider. Returns Nothing, with the reason in errMsg, when neither is asked
+        ''' for.
         ''' </summary>
         Friend Shared Function CreateProvider(ByVal useWebService As Boolean, ByVal useStormProvider As Boolean, ByRef errMsg As String) As IDataProvider
-            errMsg = "No data provider is available."
+            If useWebService OrElse useStormProvider Then Return New DataServiceProvider
+            errMsg = "No data provider is selected: set UseWebService, or an access or account token."
             Return Nothing
         End Function
 

@@ -2,6 +2,7 @@ Namespace Provider
 
     Public Enum ReturnCodes As Integer
         NoError = 0
+        [Error] = 1
     End Enum
 
     ''' <summary>
