@@ -46,15 +46,10 @@ Public Class ConfigIniTests
 
     <Fact>
     Public Sub OpenConnection_TakesQueryTimeoutFromVisDBEngineIni()
-        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        listener.Start()
-        Dim closedPort As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
-        listener.Stop()
-
         Config.GetIniSetting("visDBEngine", "Database", "QueryTimeout", "30")
         Assert.True(Config.SetIniSetting("visDBEngine", "Database", "QueryTimeout", "17"))
         Try
-            Dim engine As New DCEngine With {.ConnectionString = "Server=127.0.0.1," & closedPort & ";Database=none;User Id=u;Password=p;Connect Timeout=1;"}
+            Dim engine As New DCEngine With {.ConnectionString = "Server=127.0.0.1," & SqlServerFixture.FreePort() & ";Database=none;User Id=u;Password=p;Connect Timeout=1;"}
             Assert.False(engine.OpenConnection())
             Assert.Equal(17S, engine.QueryTimeout)
         Finally

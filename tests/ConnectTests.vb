@@ -36,13 +36,21 @@ Public Class ConnectTests
     End Sub
 
     ''' <summary>
+    ''' An application id whose VDF file names the stand-in with this login.
+    ''' </summary>
+    Private Function NewVdfApp(ByVal user As String, ByVal password As String) As String
+        Dim appId As String = "VdfApp" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Assert.True(VDFUtils.WriteConfig(appId, "|S=" & m_sql.ServerAddress & "|D=cinema|U=" & user & "|P=" & password & "|I=N|", appId & ".vdf"))
+        Return appId
+    End Function
+
+    ''' <summary>
     ''' With UseAppPathAsRoot the VDF file and visDBEngine.ini are looked up in the application
     ''' folder, which is the current folder under Mono.
     ''' </summary>
     <Fact>
     Public Sub OpenConnection_WithAnAppId_ReadsItsVdfFileAndTheIniSettings()
-        Dim appId As String = "VdfApp" & Guid.NewGuid().ToString("N").Substring(0, 6)
-        Assert.True(VDFUtils.WriteConfig(appId, "|S=" & m_sql.ServerAddress & "|D=cinema|U=sa|P=" & SqlServerFixture.Password & "|I=N|", appId & ".vdf"))
+        Dim appId As String = NewVdfApp("sa", SqlServerFixture.Password)
         Config.GetIniSetting("visDBEngine", "Database", "LoginTimeout", True, "15")
         Config.SetIniSetting("visDBEngine", "Database", "LoginTimeout", "7", True)
         Config.SetIniSetting("visDBEngine", "Database", "MaxConnectionPoolSize", "50", True)
@@ -61,8 +69,7 @@ Public Class ConnectTests
 
     <Fact>
     Public Sub OpenConnection_WithArguments_OverridesTheVdfLogin()
-        Dim appId As String = "VdfApp" & Guid.NewGuid().ToString("N").Substring(0, 6)
-        Assert.True(VDFUtils.WriteConfig(appId, "|S=" & m_sql.ServerAddress & "|D=cinema|U=nobody|P=wrong|I=N|", appId & ".vdf"))
+        Dim appId As String = NewVdfApp("nobody", "wrong")
         Try
             Using engine As New DCEngine With {.UseAppPathAsRoot = True, .AppId = appId}
                 Assert.Equal(1S, engine.OpenConnection("sa", SqlServerFixture.Password, "", "", ""))
@@ -87,11 +94,7 @@ Public Class ConnectTests
 
     <Fact>
     Public Sub OpenConnection_ToAServerThatIsNotListening_Fails()
-        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        listener.Start()
-        Dim closedPort As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
-        listener.Stop()
-        Using engine As New DCEngine With {.ConnectionString = "Server=127.0.0.1," & closedPort & ";Database=cinema;User Id=sa;Password=x;Connect Timeout=1;"}
+        Using engine As New DCEngine With {.ConnectionString = "Server=127.0.0.1," & SqlServerFixture.FreePort() & ";Database=cinema;User Id=sa;Password=x;Connect Timeout=1;"}
             Assert.False(engine.OpenConnection())
             Assert.Equal(DBErrorType.GeneralError, engine.DBErrorType)
             Assert.Contains(engine.GetLogEntryList(), Function(entry) entry.Contains("Can't open connection"))

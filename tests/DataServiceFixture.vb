@@ -14,23 +14,20 @@ Public Class DataServiceFixture
 
     Public Sub Start(ByVal sql As SqlServerFixture)
         If Service IsNot Nothing Then Return
-        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        listener.Start()
-        Settings = New DataServiceSettings With {.Port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port, .ConnectionString = sql.ConnectionString}
-        listener.Stop()
+        Settings = New DataServiceSettings With {.Port = SqlServerFixture.FreePort(), .ConnectionString = sql.ConnectionString}
         Settings.AccessTokens(StormToken) = New DataServiceSettings.AccessTokenInfo With {.SiteId = "SITE01", .WorkstationId = "WS07", .SiteTimeZone = "Pacific/Auckland", .Expires = DateTime.UtcNow.AddDays(1)}
         Settings.AccessTokens(ExpiredToken) = New DataServiceSettings.AccessTokenInfo With {.SiteId = "SITE02", .WorkstationId = "WS01", .SiteTimeZone = "UTC", .Expires = DateTime.UtcNow.AddDays(-1)}
         Service = New DataService(Settings)
         Service.Start()
     End Sub
 
-    ''' <summary>
-    ''' Stops the service and starts a new one on the same port.
-    ''' </summary>
     Public Sub StopService()
         Service.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' A new service on the stopped one's port.
+    ''' </summary>
     Public Sub RestartService()
         Service = New DataService(Settings)
         Service.Start()

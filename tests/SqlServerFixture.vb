@@ -34,6 +34,17 @@ Public Class SqlServerFixture
         End Get
     End Property
 
+    ''' <summary>
+    ''' A port on 127.0.0.1 that nothing listens on.
+    ''' </summary>
+    Public Shared Function FreePort() As Integer
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+        Return port
+    End Function
+
     Public Function NewEngine() As DCEngine
         Return New DCEngine With {.ConnectionString = ConnectionString}
     End Function

@@ -16,18 +16,11 @@ Public Class DataServiceSettings
     End Class
 
     ''' <summary>
-    ''' App.config's appSettings, then Key=Value arguments over them. A token is a setting
-    ''' "AccessToken.token" with the value "site id|workstation id|site time zone|expiry".
+    ''' A token is the setting "AccessToken.token" with the value "site id|workstation id|site
+    ''' time zone|expiry".
     ''' </summary>
     Public Shared Function Load(ByVal args As String()) As DataServiceSettings
-        Dim values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        For Each key As String In Configuration.ConfigurationManager.AppSettings.AllKeys
-            values(key) = Configuration.ConfigurationManager.AppSettings(key)
-        Next
-        For Each arg As String In args
-            Dim pos As Integer = arg.IndexOf("="c)
-            If pos > 0 Then values(arg.Substring(0, pos)) = arg.Substring(pos + 1)
-        Next
+        Dim values As Dictionary(Of String, String) = SettingValues.Load(args)
         Dim settings As New DataServiceSettings With {.Port = CInt(values("Port")), .ConnectionString = values("ConnectionString")}
         For Each entry As KeyValuePair(Of String, String) In values
             If entry.Key.StartsWith("AccessToken.", StringComparison.OrdinalIgnoreCase) Then

@@ -15,14 +15,7 @@ Public Class StandInSettings
     ''' App.config's appSettings, then Key=Value arguments over them.
     ''' </summary>
     Public Shared Function Load(ByVal args As String()) As StandInSettings
-        Dim values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        For Each key As String In Configuration.ConfigurationManager.AppSettings.AllKeys
-            values(key) = Configuration.ConfigurationManager.AppSettings(key)
-        Next
-        For Each arg As String In args
-            Dim pos As Integer = arg.IndexOf("="c)
-            If pos > 0 Then values(arg.Substring(0, pos)) = arg.Substring(pos + 1)
-        Next
+        Dim values As Dictionary(Of String, String) = SettingValues.Load(args)
         Return New StandInSettings With {
             .Port = CInt(values("Port")),
             .DatabaseFile = values("DatabaseFile"),
