@@ -10,18 +10,28 @@
 #include <stdlib.h>
 #include <string.h>
 #include <strings.h>
+#include <sys/file.h>
+#include <unistd.h>
 
 typedef struct { char *text; long len; } ini_file;
+
+/* Reads the whole of an open file. Like Windows, each call sees a file that no other write is
+   changing: readers hold a shared lock, a write an exclusive one. */
+static void read_open_file(FILE *fp, ini_file *f)
+{
+    fseek(fp, 0, SEEK_END); f->len = ftell(fp); fseek(fp, 0, SEEK_SET);
+    f->text = malloc(f->len + 1);
+    f->len = (long)fread(f->text, 1, f->len, fp);
+    f->text[f->len] = 0;
+}
 
 static int read_file(const char *name, ini_file *f)
 {
     FILE *fp = fopen(name, "rb");
     f->text = NULL; f->len = 0;
     if (!fp) return 0;
-    fseek(fp, 0, SEEK_END); f->len = ftell(fp); fseek(fp, 0, SEEK_SET);
-    f->text = malloc(f->len + 1);
-    f->len = (long)fread(f->text, 1, f->len, fp);
-    f->text[f->len] = 0;
+    flock(fileno(fp), LOCK_SH);
+    read_open_file(fp, f);
     fclose(fp);
     return 1;
 }
@@ -109,8 +119,11 @@ int WritePrivateProfileStringA(const char *section, const char *key, const char 
 {
     ini_file f;
     long ls, le, vs, ve, after, at, cut;
-    read_file(file_name, &f);
-    if (!f.text) { f.text = calloc(1, 1); }
+    FILE *fp = fopen(file_name, "r+b");
+    if (!fp) fp = fopen(file_name, "w+b");
+    if (!fp) return 0;
+    flock(fileno(fp), LOCK_EX);
+    read_open_file(fp, &f);
     const char *nl = strstr(f.text, "\r\n") ? "\r\n" : "\n";
     char *insert = malloc(strlen(section) + strlen(key) + strlen(value) + 16);
     if (find_key(&f, section, key, &ls, &le, &vs, &ve, &after)) {
@@ -123,11 +136,12 @@ int WritePrivateProfileStringA(const char *section, const char *key, const char 
         at = f.len; cut = 0;
         sprintf(insert, "%s[%s]%s%s=%s%s", (at > 0 && f.text[at - 1] != '\n') ? nl : "", section, nl, key, value, nl);
     }
-    FILE *fp = fopen(file_name, "wb");
-    if (!fp) { free(f.text); free(insert); return 0; }
+    rewind(fp);
     int ok = fwrite(f.text, 1, at, fp) == (size_t)at
           && fputs(insert, fp) >= 0
-          && fwrite(f.text + at + cut, 1, f.len - at - cut, fp) == (size_t)(f.len - at - cut);
+          && fwrite(f.text + at + cut, 1, f.len - at - cut, fp) == (size_t)(f.len - at - cut)
+          && fflush(fp) == 0
+          && ftruncate(fileno(fp), ftell(fp)) == 0;
     ok = (fclose(fp) == 0) && ok;
     free(f.text); free(insert);
     return ok;
