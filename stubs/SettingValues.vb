@@ -1,3 +1,4 @@
+' Part of the stand-ins for SQL Server and the remote data service: their settings.
 ''' <summary>
 ''' A stand-in's settings: App.config's appSettings, then Key=Value arguments over them. Both
 ''' stand-ins compile this file.

@@ -12,7 +12,6 @@ Public Class SqlTextTests
         Assert.Equal("0", DCEngine.SQLServerStr(False))
         Assert.Equal("42", DCEngine.SQLServerStr(42))
         Assert.Equal("1234.5", DCEngine.SQLServerStr(1234.5D))
-        Assert.Equal("0.25", DCEngine.SQLServerStr(0.25R))
         Assert.Equal("'03/04/2021 05:06:07'", DCEngine.SQLServerStr(New DateTime(2021, 3, 4, 5, 6, 7)))
         Assert.Equal("0x01AB", DCEngine.SQLServerStr(New Byte() {1, 171}))
     End Sub

@@ -1,3 +1,4 @@
+' Part of the stand-in for the remote data service (see DataService.vb).
 ''' <summary>
 ''' The data service stand-in's settings: its port on 127.0.0.1, the connection string of the
 ''' SQL Server its engines use, and the Storm access tokens it knows, each with the site id,

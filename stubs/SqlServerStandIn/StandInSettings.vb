@@ -1,3 +1,4 @@
+' Part of the stand-in for Microsoft SQL Server (see TdsServer.vb).
 ''' <summary>
 ''' The stand-in's settings: the port on 127.0.0.1 (0 takes a free one), the SQLite database
 ''' file, the one login it accepts, the name @@SERVERNAME gives and how long a write waits for

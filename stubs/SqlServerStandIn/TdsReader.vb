@@ -1,3 +1,4 @@
+' Part of the stand-in for Microsoft SQL Server (see TdsServer.vb).
 ''' <summary>
 ''' Reads the payload of one client message: the LOGIN7 fields, ALL_HEADERS, and RPC parameters
 ''' with their TYPE_INFO (MS-TDS 2.2.5).
@@ -10,13 +11,10 @@ Friend Class TdsReader
         m_data = data
     End Sub
 
-    Friend Property Position As Integer
+    Friend ReadOnly Property Position As Integer
         Get
             Return m_pos
         End Get
-        Set(value As Integer)
-            m_pos = value
-        End Set
     End Property
 
     Friend ReadOnly Property AtEnd As Boolean

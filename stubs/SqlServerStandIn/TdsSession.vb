@@ -1,3 +1,4 @@
+' Part of the stand-in for Microsoft SQL Server (see TdsServer.vb).
 Imports System.Collections.Concurrent
 Imports System.Net.Sockets
 

@@ -1,3 +1,4 @@
+' Part of the stand-in for Microsoft SQL Server (see TdsServer.vb).
 ''' <summary>
 ''' Builds the tokens of one TDS response (MS-TDS 2.2.7) and sends them as packets of type 4.
 ''' </summary>
@@ -17,12 +18,6 @@ Friend Class TdsWriter
     Friend Const TOKEN_DONEPROC As Byte = &HFE
     Friend Const TOKEN_DONEINPROC As Byte = &HFF
 
-    Friend ReadOnly Property Length As Long
-        Get
-            Return m_buffer.Length
-        End Get
-    End Property
-
     Friend Sub Bytes(ByVal data As Byte())
         m_out.Write(data)
     End Sub
@@ -36,10 +31,6 @@ Friend Class TdsWriter
     End Sub
 
     Friend Sub Int(ByVal value As Integer)
-        m_out.Write(value)
-    End Sub
-
-    Friend Sub [Long](ByVal value As Long)
         m_out.Write(value)
     End Sub
 
