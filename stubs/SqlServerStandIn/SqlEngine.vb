@@ -38,7 +38,6 @@ Partial Friend Class SqlEngine
     Friend Class RpcParam
         Public Name As String
         Public IsOutput As Boolean
-        Public TypeInfo As Byte()
         Public Value As Object
     End Class
 
@@ -135,7 +134,7 @@ Partial Friend Class SqlEngine
                 Dim p As New RpcParam
                 p.Name = reader.Unicode(reader.Byte())
                 p.IsOutput = (reader.Byte() And 1) <> 0
-                p.Value = reader.TypedValue(p.TypeInfo)
+                p.Value = reader.TypedValue()
                 parameters.Add(p)
             End While
             Dim ok As Boolean

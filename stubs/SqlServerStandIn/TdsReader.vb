@@ -82,11 +82,8 @@ Friend Class TdsReader
 
     ''' <summary>
     ''' One RPC parameter value after its TYPE_INFO, as the CLR value it holds (DBNull for NULL).
-    ''' The TYPE_INFO's own bytes come back in typeInfo, so an output parameter can be answered in
-    ''' the same type.
     ''' </summary>
-    Friend Function TypedValue(ByRef typeInfo As Byte()) As Object
-        Dim start As Integer = m_pos
+    Friend Function TypedValue() As Object
         Dim type As Byte = [Byte]()
         Dim maxLen As Integer
         Dim scale As Integer
@@ -105,9 +102,6 @@ Friend Class TdsReader
             Case Else
                 Throw New NotSupportedException("The stand-in does not take parameters of TDS type 0x" & type.ToString("X2") & ".")
         End Select
-        typeInfo = New Byte(m_pos - start - 1) {}
-        Array.Copy(m_data, start, typeInfo, 0, typeInfo.Length)
-
         If maxLen = &HFFFF AndAlso (type = &HE7 OrElse type = &HA7 OrElse type = &HA5) Then
             Dim plp As Byte() = ReadPlp()
             If plp Is Nothing Then Return DBNull.Value
