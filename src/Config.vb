@@ -132,7 +132,7 @@ Friend NotInheritable Class Config
         configOutput = GetConfigData(appName, useAppPathAsRoot)
 
         If Not VDFUtils.ParseDBOutput(configOutput, serverName, _
-                                   databaseName, userId, _
+                                   password, databaseName, _
                                    userId, dataProvider, useNT) Then
             Return ""
         End If
@@ -179,8 +179,8 @@ Friend NotInheritable Class Config
 
         If Not VDFUtils.ParseDBOutput(configOutput, _
                                    serverName, _
+                                   password, _
                                    databaseName, _
-                                   userId, _
                                    userId, _
                                    dataProvider, _
                                    useNT) Then

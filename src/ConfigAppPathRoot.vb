@@ -496,9 +496,9 @@ Friend Class ConfigCompactFx
             If iniReader IsNot Nothing Then iniReader.Close()
         End Try
 
-        ' defaultValue is not used. A missing file or folder, an I/O error, or a missing section
-        ' or key all give String.Empty.
-        Return String.Empty
+        ' A missing file or folder, an I/O error, or a missing section or key all give the
+        ' caller's default.
+        Return defaultValue
     End Function
 
     ''' <summary>
@@ -546,7 +546,7 @@ Friend Class ConfigCompactFx
     End Function
 
     Protected Overrides Function GetEventLog() As Object
-        Return New Diagnostics.EventLog("Application", "Calrevel Log")
+        Return New Diagnostics.EventLog("Application", ".", "Calrevel Log")
     End Function
 
     Protected Overrides Function OpenRegKey(ByVal key As String) As Microsoft.Win32.RegistryKey
@@ -713,7 +713,7 @@ Friend Class ConfigCompactFx
                             ' and tries again.
                             If nextSectionPos <> -1 AndAlso settingLinePos > nextSectionPos Then
                                 lastSectionLinePos = fileContents.IndexOf(lastSectionLine, lastSectionLinePos + lastSectionLine.Length, StringComparison.OrdinalIgnoreCase)
-                                settingLinePos = fileContents.IndexOf(settingLine, lastSectionLinePos, StringComparison.OrdinalIgnoreCase)
+                                settingLinePos = lastSectionLinePos
                             Else
                                 Exit Do
                             End If

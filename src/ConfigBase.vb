@@ -315,14 +315,15 @@ Friend Class ConfigBase
             End If
         End Try
 
-        ' An existing folder is returned with a trailing separator. An exception while checking it
-        ' clears the result.
+        ' An existing folder is returned with a trailing separator. A missing folder, or an
+        ' exception while checking it, clears the result.
         If Not String.IsNullOrEmpty(returnValue) Then
 
             Try
                 If (System.IO.Directory.Exists(returnValue)) Then
                     Return IOUtils.AppendFolderSeparator(returnValue)
                 End If
+                returnValue = ""
             Catch ex As System.Exception
                 ' For some reason, the stored path doesn't resolve, or the platform blocked access to it
                 ' Try the file system probing method
@@ -1272,7 +1273,7 @@ Friend Class ConfigBase
 
         Dim lLBoundMsg As Integer
         Dim lBUboundMsg As Integer
-        Dim comEventLogObj As System.Diagnostics.EventLog
+        Dim comEventLogObj As System.Diagnostics.EventLog = Nothing
         Dim entryMessage As String
 
         Try
@@ -1302,10 +1303,10 @@ Friend Class ConfigBase
                 comEventLogObj.WriteEntry(entryMessage & Environment.NewLine & message, System.Diagnostics.EventLogEntryType.[Error])
             End If
 
-            comEventLogObj.Close()
-
         Catch ex As System.Exception
             ' Continue the over-arching error handling and do nothing here
+        Finally
+            If comEventLogObj IsNot Nothing Then comEventLogObj.Close()
         End Try
 
     End Sub

@@ -9,11 +9,13 @@ Public Class ConnectionInfo
 Implements ICloneable
 
 ''' <summary>
-''' MemberwiseClone is a shallow copy, so the clone shares the same ProviderInfo object and
-''' a web service setter on the clone also changes the original's provider.
+''' The clone gets a copy of ProviderInfo as well, so a web service setter or a token on the
+''' clone does not change the original's provider.
 ''' </summary>
 Function Clone() As Object Implements System.ICloneable.Clone
-Return Me.MemberwiseClone()
+Dim copy As ConnectionInfo = CType(Me.MemberwiseClone(), ConnectionInfo)
+copy.ProviderInfo = Me.ProviderInfo.Clone()
+Return copy
 End Function
 
 Private m_strConnectString As String = ""

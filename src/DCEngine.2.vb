@@ -167,7 +167,6 @@ Partial Public Class DCEngine
         Catch objADOError As SqlClient.SqlException
             HandleSQLException(objADOError, DeadlockError, TimeoutError)
             If NetworkFailure Then
-                objADOError = Nothing : sqlCMD = Nothing
                 If ResolveNetworkError() Then Return True
             End If
             m_logError.Add(ERR_SOURCE, "SetSQLServerBehaviour", 0, "Network Error - Unable to Set Behaviour")
@@ -329,6 +328,7 @@ Partial Public Class DCEngine
             m_logError.Add(ERR_SOURCE, "InitPrivateTable", 0, ex.Message)
             Return Nothing
         Finally
+            cmd.Dispose() : da.Dispose()
             m_logError.Clear()
         End Try
 
@@ -363,6 +363,7 @@ Partial Public Class DCEngine
             m_logError.Add(ERR_SOURCE, "InitPrivateDataset", 0, ex.Message)
             Return Nothing
         Finally
+            cmd.Dispose() : da.Dispose()
             m_logError.Clear()
         End Try
 
@@ -431,6 +432,7 @@ Partial Public Class DCEngine
             m_logError.Add(ERR_SOURCE, "OpenRS", 0, ex.Message)
             Return False
         Finally
+            dbcmd.Dispose() : da.Dispose()
             m_logError.Clear()
         End Try
 

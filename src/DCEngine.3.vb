@@ -185,6 +185,9 @@ Partial Public Class DCEngine
     Private Function ExecSp_Impl(ByVal storedProcedureName As String, ByRef parameters As IEnumerable(Of DCProcedureParam), ByRef returnValue As Integer) As Boolean Implements IDcEngine.ExecSp
         Dim i As Integer = 0
         Dim strParam As String = ""
+        ' The parameters may come as any sequence; the calls below take them as an array of the
+        ' same objects.
+        Dim parameterArray As DCProcedureParam() = If(parameters Is Nothing, Nothing, parameters.ToArray())
 
         ' Clears all error state left over from the previous call, including network failures.
         ResetErrors(True)
@@ -198,7 +201,7 @@ Partial Public Class DCEngine
                 If InitProvider() = False Then Return False
                 ' The provider path hands back new parameter objects, which replace the caller's
                 ' collection. The direct path instead updates the caller's own objects in place.
-                Dim response As Provider.Response = m_dataProvider.ExecSPNamed(m_ConnectionInfo.ProviderInfo, storedProcedureName, ConvertToProviderParams(parameters))
+                Dim response As Provider.Response = m_dataProvider.ExecSPNamed(m_ConnectionInfo.ProviderInfo, storedProcedureName, ConvertToProviderParams(parameterArray))
                 ' A ReturnCode of 0 is the provider's success signal. The procedure's own return
                 ' code is recorded on both branches.
                 If response.ReturnCode = 0 Then
@@ -229,7 +232,7 @@ Partial Public Class DCEngine
             ' accessing the data directly from within the engine
             Try
                 If IsConnected = False AndAlso AutoConnect() = False Then Return False
-                m_sqlCMD = InitStoredProcCmd(storedProcedureName, parameters)
+                m_sqlCMD = InitStoredProcCmd(storedProcedureName, parameterArray)
 
                 ' Rows affected are kept so they can be read after the call.
                 m_intExecRowsAffected = m_sqlCMD.ExecuteNonQuery
@@ -417,9 +420,9 @@ Partial Public Class DCEngine
 
             Dim success As Boolean = GetList(parameterisedQuery.AsNonParameterised(New DCParameterisedQuery.EscapeFunctionDelegate(AddressOf SQLServerStr)), dataList)
 
-            If cacheProfile IsNot Nothing AndAlso cacheProfile.UseCache Then
+            If success AndAlso cacheProfile IsNot Nothing AndAlso cacheProfile.UseCache Then
                 ' nonParameterisedSql is only assigned when caching is on, which is why this uses
-                ' the same guard.
+                ' the same guard. A failed list is not cached.
                 SetCacheValue("GetList", nonParameterisedSql, cacheProfile, dataList)
             End If
             Return success
@@ -590,7 +593,7 @@ Partial Public Class DCEngine
             addedParameter.Size = If(addedParameter.SqlDbType = SqlDbType.VarChar, 8000, 4000) ' max len for varchar is 8000
             ' A size of -1 sends the value as (max) length.
             If Not parameterToAdd.ValueIsDBNull AndAlso parameterToAdd.Value IsNot Nothing Then
-                If parameterToAdd.ToString().Length > addedParameter.Size Then
+                If parameterToAdd.Value.ToString().Length > addedParameter.Size Then
                     ' if size is greater than the maximum then set to -1 which means use max
                     addedParameter.Size = -1
                 End If
@@ -600,9 +603,10 @@ Partial Public Class DCEngine
                 Dim paramDate As Date = CType(parameterToAdd.Value, Date)
                 ' SQL Server datetime cannot hold years before 1753, so any year below 1900 is
                 ' moved to 1900 and the month, day and time are kept. For example, 0001-03-15
-                ' 10:30:00 is sent as 1900-03-15 10:30:00. Milliseconds are not carried over.
+                ' 10:30:00 is sent as 1900-03-15 10:30:00. Milliseconds are not carried over, and
+                ' 29 February becomes 28 February, since 1900 is not a leap year.
                 If paramDate.Year > 0 And paramDate.Year < 1900 Then
-                    addedParameter.Value = New Date(1900, paramDate.Month, paramDate.Day, paramDate.Hour, paramDate.Minute, paramDate.Second)
+                    addedParameter.Value = New Date(1900, paramDate.Month, Math.Min(paramDate.Day, Date.DaysInMonth(1900, paramDate.Month)), paramDate.Hour, paramDate.Minute, paramDate.Second)
                 End If
             End If
         End If

@@ -568,10 +568,10 @@ Partial Public Class DCEngine
                 Case "DATE"
                     dtmValue = CDate(ValueToFormat)
                     ' Years before 1900 are moved to 1900, keeping the month, day and time. A
-                    ' 29 February in such a year throws, since 1900 is not a leap year.
-                    ' Milliseconds are dropped by the format below.
+                    ' 29 February in such a year becomes 28 February, since 1900 is not a leap
+                    ' year. Milliseconds are dropped by the format below.
                     If dtmValue.Year > 0 And dtmValue.Year < 1900 Then
-                        dtmValue = New DateTime(1900, dtmValue.Month, dtmValue.Day, dtmValue.Hour, dtmValue.Minute, dtmValue.Second)
+                        dtmValue = New DateTime(1900, dtmValue.Month, Math.Min(dtmValue.Day, DateTime.DaysInMonth(1900, dtmValue.Month)), dtmValue.Hour, dtmValue.Minute, dtmValue.Second)
                     End If
                     Return "'" & dtmValue.ToString("MM/dd/yyyy HH:mm:ss", ci.DateTimeFormat) & "'"
                 Case "BYTE()"

@@ -246,7 +246,7 @@ Partial Public Class DCEngine
                         If m_sqlTXN Is Nothing Then
                             If ResolveNetworkError() Then
                                 ' recursive function call, allowing any potential errors to log appropriately in the end
-                                Return Exec(SQLStatement)
+                                Return Exec(SQLStatement, FailOnZeroRowAffected)
                             End If
                         Else
                             ' Inside a transaction the work done so far on this connection is

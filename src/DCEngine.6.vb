@@ -160,6 +160,8 @@ Partial Public Class DCEngine
         Try
             Dim v = rollbackCommand.ExecuteScalar()
             If IsNumeric(v) AndAlso Integer.Parse(v) = 1 Then
+                ' A transaction begun with BeginTransaction is gone too, so its handle is dropped.
+                m_sqlTXN = Nothing
                 m_logError.Add(ERR_SOURCE, NameOf(RollbackOpenTransaction), 0, vbCr & vbLf & "The SP execution finished leaving an open transaction state which was rolled back.")
             End If
         Catch ex As Exception

@@ -154,6 +154,7 @@ Partial Public Class DCEngine
                                                       m_ConnectionInfo.UserId, m_ConnectionInfo.Password,
                                                       TimeoutSecs, m_ConnectionInfo.IntegratedSecurity)
             Try
+                If m_sqlCNN IsNot Nothing Then m_sqlCNN.Dispose()
                 m_sqlCNN = New SqlConnection
                 m_sqlCNN.ConnectionString = strCNN
                 If Not PerformOperationWithTimeout(TimeoutSecs * 1000, Sub() m_sqlCNN.Open()) Then Throw New Exception
@@ -349,7 +350,7 @@ Partial Public Class DCEngine
                 Return False
             End If
 
-            arrList = New Object(objLocalList.FieldCount, objLocalList.RowCount) {}
+            arrList = New Object(objLocalList.FieldCount - 1, objLocalList.RowCount - 1) {}
 
             Dim datarowno As Integer = 0
             While objLocalList.MoveNext()
@@ -423,7 +424,7 @@ Partial Public Class DCEngine
                     If Not objResponse.NamedParams Is Nothing Then
                         Parameters = ConvertFromProviderParams(objResponse.NamedParams)
                     End If
-                    If Not objResponse.ReturnData Is Nothing AndAlso Not objResponse.ReturnData.Tables(0) Is Nothing Then
+                    If Not objResponse.ReturnData Is Nothing AndAlso objResponse.ReturnData.Tables.Count > 0 Then
                         DataList = New DCList
                         DataList.BaseSet = objResponse.ReturnData
                     End If
@@ -461,11 +462,13 @@ Partial Public Class DCEngine
                     Return False
                 End If
 
-                ' Set the DataList
-                DataList = New DCList
-                DataList.BaseSet = ds
+                ' Set the DataList; a procedure that gives only output values has no table for it
+                If ds.Tables.Count > 0 Then
+                    DataList = New DCList
+                    DataList.BaseSet = ds
 
-                m_intExecRowsAffected = ds.Tables(0).Rows.Count
+                    m_intExecRowsAffected = ds.Tables(0).Rows.Count
+                End If
 
                 ' Include any output parameters from SPROC in the collection
                 If Not Parameters Is Nothing Then

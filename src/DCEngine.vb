@@ -463,9 +463,9 @@ Partial Public Class DCEngine
         End Get
         Set(value As Boolean)
             ' Any assignment, including False, turns web-service use off (which drops the
-            ' connection) and marks the engine as called from a web service.
+            ' connection); the flag takes the value given.
             UseWebService = False
-            m_blnCalledFromWebSvc = True
+            m_blnCalledFromWebSvc = value
         End Set
     End Property
 

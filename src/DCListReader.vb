@@ -351,10 +351,10 @@ Friend Class DCListReader
             ' The offset is narrowed to Integer, so offsets above Integer.MaxValue throw
             ' OverflowException.
             fromStart = CType(fieldOffset, Integer)
-            ' Only what fits in both the remaining source and the remaining buffer room is
-            ' copied. For example, a 10-byte field read from offset 4 into an 8-byte buffer at
-            ' offset 5 copies Min(6, 3) = 3 bytes.
-            bytesToCopy = Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset)
+            ' No more than length bytes are copied, and only what fits in both the remaining
+            ' source and the remaining buffer room. For example, a 10-byte field read from offset
+            ' 4 into an 8-byte buffer at offset 5 with a length of 8 copies Min(6, 3, 8) = 3 bytes.
+            bytesToCopy = Math.Min(Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset), length)
             For byteIndex = 0 To bytesToCopy - 1
                 buffer(bufferOffset + byteIndex) = readFrom(fromStart + byteIndex)
             Next byteIndex
@@ -376,7 +376,7 @@ Friend Class DCListReader
             readFrom = CType(m_DCList.FieldValueNoNull(columnName, Nothing), Byte())
             If Not readFrom Is Nothing Then
                 fromStart = CType(fieldOffset, Integer)
-                bytesToCopy = Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset)
+                bytesToCopy = Math.Min(Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset), length)
                 For byteIndex = 0 To bytesToCopy - 1
                     buffer(bufferOffset + byteIndex) = readFrom(fromStart + byteIndex)
                 Next byteIndex
@@ -401,7 +401,7 @@ Friend Class DCListReader
         readFrom = CType(m_DCList.FieldValueNoNull(columnIndex, Nothing), Char())
         If Not readFrom Is Nothing Then
             fromStart = CType(fieldOffset, Integer)
-            bytesToCopy = Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset)
+            bytesToCopy = Math.Min(Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset), length)
             For byteIndex = 0 To bytesToCopy - 1
                 buffer(bufferOffset + byteIndex) = readFrom(fromStart + byteIndex)
             Next byteIndex
@@ -422,7 +422,7 @@ Friend Class DCListReader
             readFrom = CType(m_DCList.FieldValueNoNull(columnName, Nothing), Char())
             If Not readFrom Is Nothing Then
                 fromStart = CType(fieldOffset, Integer)
-                bytesToCopy = Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset)
+                bytesToCopy = Math.Min(Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset), length)
                 For byteIndex = 0 To bytesToCopy - 1
                     buffer(bufferOffset + byteIndex) = readFrom(fromStart + byteIndex)
                 Next byteIndex
@@ -594,9 +594,10 @@ Friend Class DCListReader
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)> _
     Private Sub LogException(ByVal ex As Exception)
         ' The logged method name comes from the exception's own stack trace, one frame above
-        ' where the exception was raised, not from the caller of this method.
+        ' where the exception was raised, or that frame itself when the method that caught it
+        ' raised it, not from the caller of this method.
         Dim StackTrace As StackTrace = New StackTrace(ex)
-        m_ErrorLog.Add(ERROR_SOURCE, StackTrace.GetFrame(1).GetMethod().Name, "0", ex.Message)
+        m_ErrorLog.Add(ERROR_SOURCE, If(StackTrace.GetFrame(1), StackTrace.GetFrame(0)).GetMethod().Name, "0", ex.Message)
         StackTrace = Nothing
     End Sub
 #End Region

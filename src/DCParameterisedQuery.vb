@@ -11,7 +11,7 @@ Public Class DCParameterisedQuery
 
         Public Function Compare(ByVal lhs As DCProcedureParam, ByVal rhs As DCProcedureParam) As Integer Implements IComparer(Of DCProcedureParam).Compare
             If String.IsNullOrEmpty(lhs.Name) Then
-                Return 1
+                Return If(String.IsNullOrEmpty(rhs.Name), 0, 1)
             ElseIf String.IsNullOrEmpty(rhs.Name) Then
                 Return -1
             End If
@@ -71,8 +71,9 @@ Public Class DCParameterisedQuery
         Dim builder As StringBuilder = New StringBuilder()
         builder.AppendLine(_sqlStatement)
         For Each param As DCProcedureParam In _parameters
-            ' Values are written with ToString, unescaped and unquoted.
-            builder.AppendFormat("Param {0} = {1}", param.Name, If(param.ValueIsDBNull, "NULL", param.Value.ToString())).AppendLine()
+            ' Values are written with ToString, unescaped and unquoted; a value never assigned is
+            ' written as NULL too.
+            builder.AppendFormat("Param {0} = {1}", param.Name, If(param.ValueIsDBNull OrElse param.Value Is Nothing, "NULL", param.Value.ToString())).AppendLine()
         Next
         Return builder.ToString()
     End Function

@@ -9,7 +9,8 @@ Friend Class PCICardMasker
 
 #Region " Fields "
 
-    Private Shared _cardMatchRegex As New Regex("\D[3|4|5|6](?:\d[ -]*?){13,18}\D")
+    ' The closing non-digit is only looked at, not taken, so it can open the next card number.
+    Private Shared _cardMatchRegex As New Regex("\D[3|4|5|6](?:\d[ -]*?){13,18}(?=\D)")
 
 #End Region
 

@@ -229,16 +229,28 @@ Friend NotInheritable Class VDFUtils
     Friend Shared Function WrapConfigData(ByVal dbServer As String, ByVal dbName As String, _
                                           ByVal dbUser As String, ByVal dbPassword As String, ByVal integratedSecurity As Boolean) As String
 
-        Dim destString As String = "|"
+        Dim separator As String = ConfigSeparator(dbServer & dbName & dbUser & dbPassword)
+        Dim destString As String = separator
 
-        destString &= "S=" & dbServer & "|"
-        destString &= "D=" & dbName & "|"
-        destString &= "R=SQLOLEDB|"
-        destString &= "U=" & dbUser & "|"
-        destString &= "P=" & dbPassword & "|"
-        destString &= "I=" & IIf(integratedSecurity, "Y", "N") & "|"
+        destString &= "S=" & dbServer & separator
+        destString &= "D=" & dbName & separator
+        destString &= "R=SQLOLEDB" & separator
+        destString &= "U=" & dbUser & separator
+        destString &= "P=" & dbPassword & separator
+        destString &= "I=" & IIf(integratedSecurity, "Y", "N") & separator
 
         Return destString
+    End Function
+
+    ''' <summary>
+    ''' The first of these separators that the values do not hold, so that each value reads back
+    ''' whole: the readers take the separator from the first character of the data.
+    ''' </summary>
+    Private Shared Function ConfigSeparator(ByVal values As String) As String
+        For Each separator As Char In "|~^#!`"
+            If values.IndexOf(separator) < 0 Then Return separator
+        Next
+        Return "|"
     End Function
 
     Friend Shared Function WriteConfig(ByVal appName As String, ByVal inputData As String, ByVal overrideFile As String) As Boolean
@@ -326,6 +338,7 @@ Friend NotInheritable Class VDFUtils
         Dim binR As BinaryReader = Nothing
         Dim data As New ConfigInfo
         Dim size As Short
+        Dim entry As String
 
         ' Clean buffer for each iteration
         output = ""
@@ -354,7 +367,11 @@ Friend NotInheritable Class VDFUtils
                 If Len(output) = 0 Then output = "|"
 
                 If data.Name <> "" Then
-                    output &= (Decrypt(data.Name) & "=" & Decrypt(data.Value) & "|")
+                    entry = Decrypt(data.Name) & "=" & Decrypt(data.Value)
+                    ' A value that holds the separator would read back split, so the output moves
+                    ' to a separator that neither holds.
+                    If entry.Contains(output.Substring(0, 1)) Then output = output.Replace(output.Substring(0, 1), ConfigSeparator(output & entry))
+                    output &= (entry & output.Substring(0, 1))
                 End If
 
             Loop

@@ -38,7 +38,7 @@ Partial Public Class DCEngine
             Try
                 If InitProvider() = False Then
                     'error initializing provider or provider not set - errors already logged
-                    Return False
+                    Return Nothing
                 End If
 
                 Dim resp As Provider.Response = m_dataProvider.GetValue(
@@ -891,12 +891,12 @@ Public Class DCList
     ''' <remarks></remarks>
     Public Shared Function CreateFromEnumerable(Of T)(backingData As System.Collections.Generic.IEnumerable(Of T)) As DCList
         ' Columns come from T's public instance properties, and the table is named after T.
-        ' DataTable does not accept Nullable(Of ...) column types, so such a property makes
-        ' Columns.Add throw.
+        ' DataTable does not accept Nullable(Of ...) column types, so such a property gets a
+        ' column of its underlying type, where a null value is DBNull.
         Dim dt As New System.Data.DataTable(GetType(T).Name)
         Dim props As Reflection.PropertyInfo() = GetType(T).GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
         For Each prop As Reflection.PropertyInfo In props
-            dt.Columns.Add(prop.Name, prop.PropertyType)
+            dt.Columns.Add(prop.Name, If(Nullable.GetUnderlyingType(prop.PropertyType), prop.PropertyType))
         Next
 
         For Each item In backingData

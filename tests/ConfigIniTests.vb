@@ -44,6 +44,47 @@ Public Class ConfigIniTests
         Assert.Equal("A=1" & ChrW(0) & "B=2" & ChrW(0), Config.GetIniSection("Switches", IniFile))
     End Sub
 
+    ''' <summary>
+    ''' The config provider that reads INI files itself, without kernel32.
+    ''' </summary>
+    <Fact>
+    Public Sub CompactFxProvider_ReadsDefaultsAndUpdatesARepeatedSection()
+        Dim provider As New ConfigCompactFx
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), m_appName & ".ini")
+        Assert.Equal("15", provider.GetIniSetting("", "Database", "LoginTimeout", "15", file))
+
+        IO.File.WriteAllText(file, String.Join(Environment.NewLine, {"[Database]", "Driver=x", "[Paths]", "Log=y", "[Database]", "LoginTimeout=7", ""}))
+        Try
+            Assert.Equal("30", provider.GetIniSetting("", "Database", "QueryTimeout", "30", file))
+            Assert.True(provider.SetIniSetting("", "Database", "LoginTimeout", "9", file))
+            Assert.Equal(String.Join(Environment.NewLine, {"[Database]", "Driver=x", "[Paths]", "Log=y", "[Database]", "LoginTimeout=9", ""}), IO.File.ReadAllText(file))
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A config provider whose install location in the registry names a folder that is gone.
+    ''' </summary>
+    Private Class RemovedInstallConfig
+        Inherits ConfigBase
+
+        Protected Overrides Function OpenRegKey(ByVal key As String) As Microsoft.Win32.RegistryKey
+            Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\CalrevelDataTests")
+            regKey.SetValue("InstallLocation", IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N")))
+            Return regKey
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub InstallPathFromRegistry_IsEmptyWhenItsFolderIsGone()
+        Try
+            Assert.Equal("", New RemovedInstallConfig().GetCalrevelInstallPathFromReg())
+        Finally
+            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\CalrevelDataTests", False)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub OpenConnection_TakesQueryTimeoutFromVisDBEngineIni()
         Config.GetIniSetting("visDBEngine", "Database", "QueryTimeout", "30")

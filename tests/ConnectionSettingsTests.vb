@@ -42,6 +42,27 @@ Public Class ConnectionSettingsTests
         Assert.Equal("s1", copy.ServerName)
         Assert.Equal("u1", copy.UserID)
         Assert.Equal("d1", engine.DatabaseName)
+
+        copy.AccessToken = "token"
+        info.WebServiceURL = "http://127.0.0.1:1/"
+        Assert.Equal("", engine.AccessToken)
+        Assert.Equal("", engine.GetConnectionInfo().ProviderInfo.EndpointAddress)
+    End Sub
+
+    ''' <summary>
+    ''' The connect strings that Config builds from an application's VDF data, whose password
+    ''' holds the separator of the wrapped data.
+    ''' </summary>
+    <Fact>
+    Public Sub VdfConnectStrings_CarryTheDatabaseAndPassword()
+        Dim appId As String = "VdfStrings" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Assert.True(VDFUtils.WriteConfig(appId, VDFUtils.WrapConfigData("s1", "d1", "u1", "p|1", False), appId & ".vdf"))
+        Try
+            Assert.Equal("Server=s1;Database=d1;UID=u1;PWD=p|1;", Config.Invoke(New Object() {"GetRDOConnectString", appId}, True))
+            Assert.Equal("Provider=SQLOLEDB;Server=s1;Database=d1;UID=u1;PWD=p|1;", Config.Invoke(New Object() {"GetADOConnectString", appId}, True))
+        Finally
+            IO.File.Delete(appId & ".vdf")
+        End Try
     End Sub
 
 End Class

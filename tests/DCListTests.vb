@@ -89,16 +89,46 @@ Public Class DCListTests
     Public Class Seat
         Public Property Row As String
         Public Property Number As Integer
+        Public Property Price As Decimal?
     End Class
 
     <Fact>
     Public Sub CreateFromEnumerable_MakesAColumnPerProperty()
-        Dim list As DCList = DCList.CreateFromEnumerable({New Seat With {.Row = "A", .Number = 1}, New Seat With {.Row = "B", .Number = 7}})
+        Dim list As DCList = DCList.CreateFromEnumerable({New Seat With {.Row = "A", .Number = 1}, New Seat With {.Row = "B", .Number = 7, .Price = 9.5D}})
         Assert.Equal("Seat", list.DataTable.TableName)
         Assert.Equal(2, list.RowCount)
+        Assert.Equal(DBNull.Value, list.FieldValue("Price"))
         list.MoveTo(1)
         Assert.Equal("B", list.FieldValue("Row"))
         Assert.Equal(7, list.FieldValue("Number"))
+        Assert.Equal(9.5D, list.FieldValue("Price"))
+    End Sub
+
+    ''' <summary>
+    ''' The reader that provider mode hands out over a list.
+    ''' </summary>
+    <Fact>
+    Public Sub DCListReader_CopiesNoMoreThanAskedAndFallsBackOnABadValue()
+        Dim dt As New DataTable("Ticket")
+        dt.Columns.Add("Code", GetType(Byte()))
+        dt.Columns.Add("Letters", GetType(Char()))
+        dt.Columns.Add("Key", GetType(Object))
+        dt.Rows.Add(New Byte() {1, 2, 3, 4, 5, 6}, "abcdef".ToCharArray(), "not a guid")
+        Dim list As DCList = Nothing
+        Assert.True(New DCEngine().GetList(dt, list))
+        Using reader As New DCListReader(list)
+            Assert.True(reader.Read())
+            Dim bytes(7) As Byte
+            Assert.Equal(2L, reader.GetBytes(0, 1, bytes, 0, 2))
+            Assert.Equal(1L, reader.GetBytes("Code", 0, bytes, 6, 1))
+            Assert.Equal(New Byte() {2, 3, 0, 0, 0, 0, 1, 0}, bytes)
+            Dim letters(7) As Char
+            Assert.Equal(2L, reader.GetChars(1, 0, letters, 0, 2))
+            Assert.Equal(1L, reader.GetChars("Letters", 2, letters, 2, 1))
+            Assert.Equal("abc", New String(letters, 0, 3))
+            Assert.Equal(ChrW(0), letters(3))
+            Assert.Equal(Guid.Empty, reader.GetGuid("Key", Guid.Empty))
+        End Using
     End Sub
 
     <Fact>

@@ -48,10 +48,12 @@ Public Class ErrorTraceCacheTests
         Using engine As DCEngine = m_sql.NewEngine()
             Assert.False(engine.Exec("UPDATE " & table & " SET Card = '4111111111111111'"))
             Assert.Equal(New List(Of Integer) From {208}, engine.DBErrorNumbers)
+            Assert.False(engine.Exec("UPDATE " & table & " SET Card = '5555555555554444 4111111111111111'"))
         End Using
         Dim logText As String = IO.File.ReadAllText(IO.Path.Combine(Config.GetCalrevelLogPath(), "visDBEngine.log"))
         Dim entry As String = logText.Substring(logText.IndexOf(table))
         Assert.Contains("'411111xxxxxx1111'", entry)
+        Assert.Contains("'555555xxxxxx4444 411111xxxxxx1111'", entry)
         Assert.DoesNotContain("4111111111111111", logText)
     End Sub
 
@@ -76,7 +78,7 @@ Public Class ErrorTraceCacheTests
     ''' <summary>
     ''' A cache as a caller hands one in.
     ''' </summary>
-    Private Class DictionaryCache
+    Friend Class DictionaryCache
         Implements Caching.IDcCache
         Public ReadOnly Values As New Dictionary(Of String, Object)
 

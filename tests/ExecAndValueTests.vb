@@ -59,6 +59,8 @@ Public Class ExecAndValueTests
             Assert.Equal("Cars", DirectCast(engine, IDcEngine).GetValueNoNull(byId, "none"))
             Dim missing As New DCParameterisedQuery("SELECT Title FROM " & film & " WHERE Id = @Id", New DCProcedureParam() {New DCProcedureParam("Id", 99)})
             Assert.Equal("none", DirectCast(engine, IDcEngine).GetValueNoNull(missing, "none"))
+            Dim longText As New DCParameterisedQuery("SELECT @Text", New DCProcedureParam() {New DCProcedureParam("Text", New String("x"c, 5000))})
+            Assert.Equal(5000, CStr(DirectCast(engine, IDcEngine).GetValueNoNull(longText, "")).Length)
         End Using
     End Sub
 

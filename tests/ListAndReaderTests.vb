@@ -51,6 +51,7 @@ Public Class ListAndReaderTests
             Assert.True(engine.GetArray("SELECT Id, Title FROM " & film & " ORDER BY Id", values))
             Assert.Equal("Up", values(1, 0))
             Assert.Equal(2, values(0, 1))
+            Assert.Equal({2, 2}, {values.GetLength(0), values.GetLength(1)})
 
             Dim row As DCRow = Nothing
             Assert.True(engine.GetRow(film, "Id = 2", row))

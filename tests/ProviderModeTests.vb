@@ -99,12 +99,32 @@ Public Class ProviderModeTests
             Assert.True(engine.ExecSP("Title" & film, parameters, returnValue))
             Assert.Equal(5, returnValue)
             Assert.Equal("Up", parameters(1).Value)
+            Dim asList As IEnumerable(Of DCProcedureParam) = New List(Of DCProcedureParam) From {New DCProcedureParam("Id", 2), New DCProcedureParam("Title", Nothing)}
+            Assert.True(DirectCast(engine, IDcEngine).ExecSp("Title" & film, asList, returnValue))
+            Assert.Equal("Cars", asList(1).Value)
 
             Dim list As DCList = Nothing
             parameters = {New DCProcedureParam("Id", 2), New DCProcedureParam("Title", Nothing)}
             Assert.True(engine.GetList("Title" & film, parameters, list))
             Assert.Equal(2, list.RowCount)
             Assert.Equal("Cars", parameters(1).Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Provider_CachesOnlyTheListsItGot()
+        Dim film As String = NewFilmTable()
+        Dim cache As New ErrorTraceCacheTests.DictionaryCache
+        Dim profile As New Caching.CacheProfile With {.UseCache = True, .TimeToCache = TimeSpan.FromMinutes(1)}
+        Using engine As DCEngine = m_service.NewWebServiceEngine()
+            engine.Cache = cache
+            Dim list As IDcList = Nothing
+            Dim byId As New DCParameterisedQuery("SELECT Title FROM " & film & " WHERE Id = @Id", {New DCProcedureParam("Id", 1)})
+            Assert.True(DirectCast(engine, IDcEngine).GetList(byId, list, profile))
+            Dim broken As New DCParameterisedQuery("SELECT Nope FROM " & film & " WHERE Id = @Id", {New DCProcedureParam("Id", 1)})
+            Assert.False(DirectCast(engine, IDcEngine).GetList(broken, list, profile))
+            Assert.False(DirectCast(engine, IDcEngine).GetList(broken, list, profile))
+            Assert.Equal(1, cache.Values.Count)
         End Using
     End Sub
 

@@ -42,6 +42,12 @@ Public Class SqlTextTests
     End Sub
 
     <Fact>
+    Public Sub ParameterisedQueryToString_WritesAParameterWithNoValueAsNull()
+        Dim query As New DCParameterisedQuery("SELECT @Id", New DCProcedureParam() {New DCProcedureParam With {.Name = "Id"}})
+        Assert.Equal("SELECT @Id" & Environment.NewLine & "Param Id = NULL" & Environment.NewLine, query.ToString())
+    End Sub
+
+    <Fact>
     Public Sub Builders_WriteTheirStatements()
         Dim insert As New SQLInsertBuilder("Film")
         insert.SetFieldValue("Id", 1)

@@ -61,6 +61,9 @@ Public Class StoredProcedureTests
             Assert.True(DirectCast(engine, IDcEngine).ExecSp(procedure, asEnumerable, returnValue))
             Assert.Equal(7, returnValue)
             Assert.Equal("Cars", asEnumerable(2).Value)
+            Dim asList As IEnumerable(Of DCProcedureParam) = New List(Of DCProcedureParam) From {New DCProcedureParam("Id", 1), New DCProcedureParam("Title", Nothing)}
+            Assert.True(DirectCast(engine, IDcEngine).ExecSp(procedure, asList, returnValue))
+            Assert.Equal("Up", asList(1).Value)
 
             Assert.False(engine.ExecSP("NoSuch" & procedure, parameters, returnValue))
             Assert.Contains(engine.GetLogEntryList(), Function(entry) entry.Contains("NoSuch" & procedure))
@@ -77,6 +80,12 @@ Public Class StoredProcedureTests
             Assert.Equal(1, list.RowCount)
             Assert.Equal("Up", list.FieldValue("Title"))
             Assert.Equal("Cars", parameters(2).Value)
+
+            ' A procedure that gives its outputs and no rows.
+            Assert.True(engine.Exec("CREATE PROCEDURE Title" & procedure & " @Id INT, @Title NVARCHAR(50) OUTPUT AS SELECT @Title = Title FROM " & procedure.Substring(5) & " WHERE Id = @Id"))
+            parameters = {New DCProcedureParam("Id", 1), New DCProcedureParam("Title", Nothing)}
+            Assert.True(engine.GetList("Title" & procedure, parameters, list))
+            Assert.Equal("Up", parameters(1).Value)
         End Using
     End Sub
 

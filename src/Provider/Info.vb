@@ -22,6 +22,10 @@ Namespace Provider
         Public Property SiteId As String
         Public Property WorkstationId As String
         Public Property SiteTimeZone As String
+
+        Friend Function Clone() As Info
+            Return CType(MemberwiseClone(), Info)
+        End Function
     End Class
 
 End Namespace
