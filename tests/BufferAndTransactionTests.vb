@@ -1,6 +1,6 @@
 ''' <summary>
-''' J7 and J9 against the SQL Server stand-in: the exec buffer's one transaction, and the caller's
-''' own transactions.
+''' The exec buffer's one transaction, and the caller's own transactions, against the SQL Server
+''' stand-in.
 ''' </summary>
 <Collection("SqlServer")>
 Public Class BufferAndTransactionTests

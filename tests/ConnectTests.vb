@@ -1,5 +1,5 @@
 ''' <summary>
-''' J1 and J14: connecting to the SQL Server stand-in in the ways the engine offers.
+''' Connecting to the SQL Server stand-in in the ways the engine offers.
 ''' </summary>
 <Collection("SqlServer")>
 Public Class ConnectTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J14: connection settings and the strings built from them, without a server.
+''' Connection settings and the strings built from them, without a server.
 ''' </summary>
 Public Class ConnectionSettingsTests
 

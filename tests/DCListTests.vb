@@ -1,5 +1,5 @@
 ''' <summary>
-''' J4: lists and rows built from data the caller hands in, read the way callers read them.
+''' Lists and rows built from data the caller hands in, read the way callers read them.
 ''' </summary>
 Public Class DCListTests
 

@@ -1,6 +1,6 @@
 ''' <summary>
-''' J10, J11 and J12 against the SQL Server stand-in: error classification and logging, trace
-''' events, and the caller's cache.
+''' Error classification and logging, trace events, and the caller's cache, against the SQL Server
+''' stand-in.
 ''' </summary>
 <Collection("SqlServer")>
 Public Class ErrorTraceCacheTests

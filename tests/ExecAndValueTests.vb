@@ -1,5 +1,5 @@
 ''' <summary>
-''' J2, J3 and J13 against the SQL Server stand-in: statements, single values and built SQL.
+''' Statements, single values and built SQL, against the SQL Server stand-in.
 ''' </summary>
 <Collection("SqlServer")>
 Public Class ExecAndValueTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J4, J5 and J6 against the SQL Server stand-in: lists, rows, readers and the result set cursor.
+''' Lists, rows, readers and the result set cursor, against the SQL Server stand-in.
 ''' </summary>
 <Collection("SqlServer")>
 Public Class ListAndReaderTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J15: the engine's jobs in provider mode, through the data service stand-in in front of the SQL
+''' The engine's work in provider mode, through the data service stand-in in front of the SQL
 ''' Server stand-in.
 ''' </summary>
 <Collection("SqlServer")>

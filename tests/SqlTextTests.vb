@@ -1,5 +1,5 @@
 ''' <summary>
-''' J13: SQL literals and statements built without a server.
+''' SQL literals and statements built without a server.
 ''' </summary>
 Public Class SqlTextTests
 

@@ -1,6 +1,6 @@
 ''' <summary>
-''' J8 against the SQL Server stand-in: stored procedures called positionally, by name, through
-''' IDcEngine and as a list.
+''' Stored procedures called positionally, by name, through IDcEngine and as a list, against the SQL
+''' Server stand-in.
 ''' </summary>
 <Collection("SqlServer")>
 Public Class StoredProcedureTests
