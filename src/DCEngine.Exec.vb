@@ -133,7 +133,7 @@ Partial Public Class DCEngine
             End If
             WriteAdoErrors("OpenConnection", exSQL, "")
             DropCNN()
-        Catch exASC As ConnectionTimeoutException
+        Catch exTimeout As ConnectionTimeoutException
             m_logError.Add(ERR_SOURCE, "OpenConnection", 0, "Timeout error. Can't open connection: " & m_ConnectionInfo.GetConnectionStringForLog)
             m_DBErrorType = DBErrorType.Timeout
             DropCNN()
@@ -180,8 +180,8 @@ Partial Public Class DCEngine
         Call ResetErrors(True)
 
         If m_blnEnableTraceLogEvents Then
-            Dim mvarEvt As New evtTraceLog(SQLStatement, "Exec", "EXEC")
-            RaiseEvent TraceLogEvent(Me, mvarEvt)
+            Dim evt As New evtTraceLog(SQLStatement, "Exec", "EXEC")
+            RaiseEvent TraceLogEvent(Me, evt)
         End If
 
         If Me.m_ConnectionInfo.UseProvider Then
@@ -472,8 +472,8 @@ Partial Public Class DCEngine
                         Try
 
                             If m_blnEnableTraceLogEvents Then
-                                Dim mvarEvt As New evtTraceLog(SQLStatement, "ExecBuffer", "EXEC")
-                                RaiseEvent TraceLogEvent(Me, mvarEvt)
+                                Dim evt As New evtTraceLog(SQLStatement, "ExecBuffer", "EXEC")
+                                RaiseEvent TraceLogEvent(Me, evt)
                             End If
 
                             objCMD.CommandText = SQLStatement   'cant step back to the ADO buffer execution process with an additional property (not needed)
@@ -675,8 +675,8 @@ Partial Public Class DCEngine
     Public Function ExecSPInit(ByRef StoredProcedureName As String, ByRef ParamCount As Integer) As Boolean
 
         If m_blnEnableTraceLogEvents Then
-            Dim mvarEvt As New evtTraceLog(StoredProcedureName, "ExecSPInit", "SP")
-            RaiseEvent TraceLogEvent(Me, mvarEvt)
+            Dim evt As New evtTraceLog(StoredProcedureName, "ExecSPInit", "SP")
+            RaiseEvent TraceLogEvent(Me, evt)
         End If
 
         Call ResetErrors(False)
@@ -692,7 +692,7 @@ Partial Public Class DCEngine
             ' Just store the SP name and parameters to be passed to the Provider Proc in ExecSP.
             ReDim m_arrExecSPParams(0)
             m_strExecSPName = StoredProcedureName
-            m_strExecSPReturnParams = Nothing
+            m_arrExecSPReturnParams = Nothing
             Return True
 
         Else

@@ -23,7 +23,7 @@ Partial Public Class DCEngine
         If m_ConnectionInfo.UseProvider Then
             Try
                 If Not InitProvider() Then Return False
-                objResponse = m_DataProvider.InvokeCommand(m_ConnectionInfo.ProviderInfo, "ROLLBACKTRANSACTION")
+                objResponse = m_dataProvider.InvokeCommand(m_ConnectionInfo.ProviderInfo, "ROLLBACKTRANSACTION")
                 If objResponse.ReturnCode = 0 Then
                     Return True
                 Else

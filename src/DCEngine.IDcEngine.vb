@@ -87,9 +87,8 @@ Partial Public Class DCEngine
 
     Private Function InitStoredProcCmd(ByVal StoredProcedureName As String, ByVal Parameters() As DCProcedureParam) As SqlCommand
 
-        Dim storedProcCmd As New SqlCommand
-        Dim ptrCMD As SqlCommand
-        Dim ptrCNT As DCProcedureParam
+        Dim storedProcCmd As SqlCommand
+        Dim param As DCProcedureParam
         Dim strParam As String = ""
         Dim i As Integer
 
@@ -97,34 +96,33 @@ Partial Public Class DCEngine
         storedProcCmd = InitCMD(CommandType.StoredProcedure)
 
         'set the name of the stored procedure to be called
-        ptrCMD = storedProcCmd
-        ptrCMD.CommandText = StoredProcedureName
+        storedProcCmd.CommandText = StoredProcedureName
 
         'discover the parameters of the stored procedure and attach them to the SqlCommand variable.
-        SqlCommandBuilder.DeriveParameters(ptrCMD)
+        SqlCommandBuilder.DeriveParameters(storedProcCmd)
 
         'default all parameters to be null when executing the stored procedure
         'notice that this is done from item '1' rather than '0' - item zero of the collection
         'is the return value of the stored procedure
-        For i = 1 To ptrCMD.Parameters.Count - 1
+        For i = 1 To storedProcCmd.Parameters.Count - 1
             ' DeriveParameters lists every parameter of the procedure. Any parameter the caller
             ' does not supply is therefore sent as NULL, not left to the procedure's own default.
-            ptrCMD.Parameters(i).Value = DBNull.Value
+            storedProcCmd.Parameters(i).Value = DBNull.Value
         Next
         'with the parameter array in the function header, loop through each parameter and set it by name
         If Not Parameters Is Nothing Then
-            For Each ptrCNT In Parameters
-                If Not ptrCNT Is Nothing Then
-                    strParam = ptrCNT.Name
+            For Each param In Parameters
+                If Not param Is Nothing Then
+                    strParam = param.Name
                     ' Names are accepted with or without the leading "@", so "CustomerId" matches
                     ' "@CustomerId".
                     If Not strParam.StartsWith("@") Then strParam = "@" & strParam
                     ' Supplied names that the procedure does not declare are ignored silently.
-                    If ptrCMD.Parameters.Contains(strParam) Then
-                        If ptrCNT.ValueIsDBNull Then
-                            ptrCMD.Parameters(strParam).Value = DBNull.Value
+                    If storedProcCmd.Parameters.Contains(strParam) Then
+                        If param.ValueIsDBNull Then
+                            storedProcCmd.Parameters(strParam).Value = DBNull.Value
                         Else
-                            ptrCMD.Parameters(strParam).Value = ptrCNT.Value
+                            storedProcCmd.Parameters(strParam).Value = param.Value
                         End If
                     End If
                 End If
@@ -207,12 +205,12 @@ Partial Public Class DCEngine
                 If response.ReturnCode = 0 Then
                     'no errors were encountered - so turn the returned parameters back into the type that our client is expecting
                     parameters = ConvertFromProviderParams(response.NamedParams)
-                    m_strExecSPReturnCode = response.SPReturnCode
-                    returnValue = m_strExecSPReturnCode
+                    m_intExecSPReturnCode = response.SPReturnCode
+                    returnValue = m_intExecSPReturnCode
                     Return True
                 Else
-                    m_strExecSPReturnCode = response.SPReturnCode
-                    returnValue = m_strExecSPReturnCode
+                    m_intExecSPReturnCode = response.SPReturnCode
+                    returnValue = m_intExecSPReturnCode
 
                     'handles identification of deadlock / timeout error codes returned from the provider
                     HandleProviderErrors(response, Me.DeadlockError, Me.TimeoutError)

@@ -37,7 +37,7 @@ Partial Public Class DCEngine
     Private m_arrExecSPParams As Object() = Nothing
 
     Private m_strExecSPName As String = ""
-    Private m_strExecSPReturnCode As Integer = 0
+    Private m_intExecSPReturnCode As Integer = 0
 
 #Region "Member Vars"
 
@@ -71,10 +71,10 @@ Partial Public Class DCEngine
         m_DBErrorType = Calrevel.Data.DBErrorType.GeneralError
 
         Try
-            Dim ExpectedError As SqlError
+            Dim sqlErr As SqlError
 
-            For Each ExpectedError In exSQL.Errors
-                Dim intNumber As Integer = ExpectedError.Number
+            For Each sqlErr In exSQL.Errors
+                Dim intNumber As Integer = sqlErr.Number
 
                 m_listDBErrorNumbers.Add(intNumber)
 
@@ -104,7 +104,7 @@ Partial Public Class DCEngine
                         m_logError.Clear()
                         m_DBErrorType = Calrevel.Data.DBErrorType.DBConstraint
                     Case Else
-                        If ExpectedError.State.ToString = "08S01" Or InStr(1, LCase(ExpectedError.Message), "server does not exist") <> 0 Then
+                        If sqlErr.State.ToString = "08S01" Or InStr(1, LCase(sqlErr.Message), "server does not exist") <> 0 Then
                             SetNetworkFailState(True, Calrevel.Data.NetworkErrorType.General)
                             m_logError.Add(ERR_SOURCE, "HandleSQLException", 0, "Network Error.")
                             m_logError.Clear()
@@ -123,27 +123,27 @@ Partial Public Class DCEngine
 
         Dim strError As String = ""
         Dim strProcessedError As String = ""
-        Dim ExpectedError As SqlError
+        Dim sqlErr As SqlError
 
         If SQLStmt <> "" Then
             m_logError.Add(ERR_SOURCE, METHOD, 0, "The following Error(s) were generated executing or processing the following statement: " & ControlChars.NewLine & SQLStmt)
         End If
 
-        For Each ExpectedError In exSQL.Errors
+        For Each sqlErr In exSQL.Errors
 
             'Handle some typical and annoying errors so that they do not clutter up the log
-            If ExpectedError.Message.ToUpper.StartsWith("LOGIN FAILED") Or ExpectedError.Number = 18456 Then
+            If sqlErr.Message.ToUpper.StartsWith("LOGIN FAILED") Or sqlErr.Number = 18456 Then
                 strProcessedError = "Login Failed"
             Else
-                strProcessedError = ExpectedError.Message
+                strProcessedError = sqlErr.Message
             End If
 
-            strError = Chr(9) & "Error: " & strProcessedError & ControlChars.NewLine & Chr(9) & "Procedure: " & ExpectedError.Procedure & ControlChars.NewLine & Chr(9) & "Line: " & CStr(ExpectedError.LineNumber) & ", Class: " & CStr(ExpectedError.Class) & ", State: " & CStr(ExpectedError.State) & "----"
+            strError = Chr(9) & "Error: " & strProcessedError & ControlChars.NewLine & Chr(9) & "Procedure: " & sqlErr.Procedure & ControlChars.NewLine & Chr(9) & "Line: " & CStr(sqlErr.LineNumber) & ", Class: " & CStr(sqlErr.Class) & ", State: " & CStr(sqlErr.State) & "----"
             ' The SQL error number is logged here, where the other log calls pass 0.
-            m_logError.Add(ERR_SOURCE, METHOD, CStr(ExpectedError.Number), strError)
+            m_logError.Add(ERR_SOURCE, METHOD, CStr(sqlErr.Number), strError)
 
             If m_blnEnableTraceLogEvents Then
-                RaiseEvent TraceLogEvent(Me, New evtTraceLog(ExpectedError.Message, "WriteAdoErrors", "ERROR"))
+                RaiseEvent TraceLogEvent(Me, New evtTraceLog(sqlErr.Message, "WriteAdoErrors", "ERROR"))
             End If
         Next
 

@@ -83,8 +83,8 @@ Partial Public Class DCEngine
                     ' These are kept so that ExecSPGetReturn, ExecSPGetNextOutParam and
                     ' ExecSPGetReturnParamArray can answer in provider mode without a command
                     ' object.
-                    m_strExecSPReturnParams = objProvResponse.ReturnParams
-                    m_strExecSPReturnCode = objProvResponse.SPReturnCode
+                    m_arrExecSPReturnParams = objProvResponse.ReturnParams
+                    m_intExecSPReturnCode = objProvResponse.SPReturnCode
                     Return True
                 Else
                     HandleProviderErrors(objProvResponse, DeadlockError, TimeoutError)
@@ -182,7 +182,7 @@ Partial Public Class DCEngine
         ResetErrors(True)
 
         If m_ConnectionInfo.UseProvider Then
-            Return m_strExecSPReturnCode
+            Return m_intExecSPReturnCode
 
         Else
             Try
@@ -223,11 +223,11 @@ Partial Public Class DCEngine
             If m_intExecSPParam - 1 > m_intExecSPNumRHSParams Then
                 m_logError.Add(ERR_SOURCE, NameOf(ExecSPGetNextOutParam), 0, "Procedure: " & m_strExecSPName & ". Current Param: " & CStr(m_intExecSPParam) & ". No more OUT params found. Expected Param count: " & CStr(m_intExecSPNumRHSParams))
                 Return Nothing
-            ElseIf m_intExecSPParam - 1 > m_strExecSPReturnParams.GetUpperBound(0) Then
+            ElseIf m_intExecSPParam - 1 > m_arrExecSPReturnParams.GetUpperBound(0) Then
                 m_logError.Add(ERR_SOURCE, NameOf(ExecSPGetNextOutParam), 0, "Procedure: " & m_strExecSPName & ". Current Param: " & CStr(m_intExecSPParam) & ". No more OUT params found. Expected Param count: " & CStr(m_intExecSPNumRHSParams))
                 Return Nothing
             Else
-                Return m_strExecSPReturnParams(m_intExecSPParam - 1)
+                Return m_arrExecSPReturnParams(m_intExecSPParam - 1)
             End If
 
         Else
@@ -286,28 +286,28 @@ Partial Public Class DCEngine
         ResetErrors(True)
 
         If m_ConnectionInfo.UseProvider Then
-            Return Me.m_strExecSPReturnParams
+            Return Me.m_arrExecSPReturnParams
 
         Else
             ' Direct database access code
             Dim intCount As Integer = 0
             ' With no output parameters the result has one Nothing element, not zero. For example,
             ' parameters [return, in, out, inout] give a two-element array.
-            ReDim m_strExecSPReturnParams(intCount)
+            ReDim m_arrExecSPReturnParams(intCount)
 
             Try
                 For Each sqlParam As SqlParameter In m_sqlCMD.Parameters
                     ' Only Output and InputOutput values are collected, in collection order. The
                     ' return value is excluded.
                     If sqlParam.Direction = ParameterDirection.Output Or sqlParam.Direction = ParameterDirection.InputOutput Then
-                        ReDim Preserve m_strExecSPReturnParams(intCount)
-                        m_strExecSPReturnParams(intCount) = sqlParam.Value
+                        ReDim Preserve m_arrExecSPReturnParams(intCount)
+                        m_arrExecSPReturnParams(intCount) = sqlParam.Value
                         intCount = intCount + 1
 
                     End If
                 Next
 
-                Return m_strExecSPReturnParams
+                Return m_arrExecSPReturnParams
 
             Catch ex As SqlException
                 HandleSQLException(ex, DeadlockError, TimeoutError)

@@ -45,7 +45,7 @@ Partial Public Class DCEngine
     Private m_arrlistExecBufferSQLStmts As ArrayList
     Private m_intExecBufferRowsAffected As Integer
     Private m_blnExecBufferNeedsClearing As Boolean
-    Private m_strExecSPReturnParams() As Object
+    Private m_arrExecSPReturnParams() As Object
 
 
     Private Const ERR_SOURCE As String = "DCEngine"
