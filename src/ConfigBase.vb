@@ -253,7 +253,7 @@ Friend Class ConfigBase
         ' terminator. For example, "A=1", "B=2" come back as "A=1" & Chr(0) & "B=2" & Chr(0),
         ' which is 8 characters.
         Do
-            tempArray = New String(Chr(0), retLen)
+            tempArray = New String(ControlChars.NullChar, retLen)
             iRetLen = NativeMethods.GetPrivateProfileSection(sectionName, tempArray, retLen, iniFile)
             ' Return value is the length of the string
             ' Value returned doesn't include terminating NULL
@@ -668,7 +668,7 @@ Friend Class ConfigBase
             ' The section text is Chr(0)-separated. The trailing Chr(0) is trimmed first so Split
             ' does not add an empty last entry. "A=1" & Chr(0) & "B=2" & Chr(0) becomes {"A=1",
             ' "B=2"}.
-            returnedList = New List(Of String)(serverConfigPath.TrimEnd(CChar(Convert.ToChar(0))).Split(CChar(Convert.ToChar(0))))
+            returnedList = New List(Of String)(serverConfigPath.TrimEnd(ControlChars.NullChar).Split(ControlChars.NullChar))
             Dim appIndex As Integer = 0
             ' Without getSwitchConnection only the part before "=" is kept, so "A=1" becomes "A".
             ' Entries with no "=", or that start with "=", are left whole.

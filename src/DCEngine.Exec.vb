@@ -36,7 +36,7 @@ Partial Public Class DCEngine
                     Dim RetVal As Provider.Response = m_dataProvider.OpenConnection(m_ConnectionInfo.ProviderInfo)
                     ' Any non-zero ReturnCode is treated as failure, and its deadlock and timeout
                     ' flags are set from the response.
-                    If RetVal.ReturnCode <> 0 Then
+                    If RetVal.ReturnCode <> ReturnCodes.NoError Then
                         WriteProviderErrors(RetVal, "OpenConnection")
                         HandleProviderErrors(RetVal, DeadlockError, TimeoutError)
                         Return 0
@@ -191,7 +191,7 @@ Partial Public Class DCEngine
                 If InitProvider() Then
 
                     Dim RetVal As Provider.Response = m_dataProvider.Exec(m_ConnectionInfo.ProviderInfo, SQLStatement)
-                    If RetVal.ReturnCode = 0 Then
+                    If RetVal.ReturnCode = ReturnCodes.NoError Then
                         m_intExecRowsAffected = RetVal.RowsAffected
                         Return True
                     Else
@@ -384,7 +384,7 @@ Partial Public Class DCEngine
                     ' The Long flag becomes a Boolean for the provider, and only the value 1 means
                     ' true.
                     Dim RetVal As Provider.Response = m_dataProvider.ExecBuffer(m_ConnectionInfo.ProviderInfo, DirectCast(m_arrlistExecBufferSQLStmts.ToArray(GetType(String)), String()), FailOnZeroRowAffected = 1)
-                    If RetVal.ReturnCode = 0 Then
+                    If RetVal.ReturnCode = ReturnCodes.NoError Then
                         m_intExecBufferRowsAffected = RetVal.RowsAffected
                         Return True
                     Else

@@ -24,7 +24,7 @@ Partial Public Class DCEngine
             Try
                 If Not InitProvider() Then Return False
                 objResponse = m_dataProvider.InvokeCommand(m_ConnectionInfo.ProviderInfo, "ROLLBACKTRANSACTION")
-                If objResponse.ReturnCode = 0 Then
+                If objResponse.ReturnCode = Provider.ReturnCodes.NoError Then
                     Return True
                 Else
                     HandleProviderErrors(objResponse, DeadlockError, TimeoutError)
@@ -142,7 +142,7 @@ Partial Public Class DCEngine
             If Not InitProvider() Then Return False
             Dim objResponse As Provider.Response
             objResponse = m_dataProvider.RetryBrokenConnection(m_ConnectionInfo.ProviderInfo, TimeoutSecs)
-            If objResponse.ReturnCode = 0 Then
+            If objResponse.ReturnCode = Provider.ReturnCodes.NoError Then
                 ResetErrors(True)
                 Return True
             Else
@@ -420,7 +420,7 @@ Partial Public Class DCEngine
 
                 Dim objResponse As Provider.Response
                 objResponse = m_dataProvider.GetListProcedure(m_ConnectionInfo.ProviderInfo, StoredProcedureName, ConvertToProviderParams(Parameters))
-                If objResponse.ReturnCode = 0 Then
+                If objResponse.ReturnCode = Provider.ReturnCodes.NoError Then
                     If Not objResponse.NamedParams Is Nothing Then
                         Parameters = ConvertFromProviderParams(objResponse.NamedParams)
                     End If
@@ -671,7 +671,7 @@ Partial Public Class DCEngine
                 If Not InitProvider() Then Return False
                 Dim objResponse As Provider.Response
                 objResponse = m_dataProvider.GetList(m_ConnectionInfo.ProviderInfo, strSQL)
-                If objResponse.ReturnCode = 0 AndAlso Not objResponse.ReturnData Is Nothing AndAlso Not objResponse.ReturnData.Tables(0) Is Nothing Then
+                If objResponse.ReturnCode = Provider.ReturnCodes.NoError AndAlso Not objResponse.ReturnData Is Nothing AndAlso Not objResponse.ReturnData.Tables(0) Is Nothing Then
                     DataRow = New DCRow
                     DataRow.DataTable = objResponse.ReturnData.Tables(0)
                     Return True

@@ -202,7 +202,7 @@ Partial Public Class DCEngine
                 Dim response As Provider.Response = m_dataProvider.ExecSPNamed(m_ConnectionInfo.ProviderInfo, storedProcedureName, ConvertToProviderParams(parameterArray))
                 ' A ReturnCode of 0 is the provider's success signal. The procedure's own return
                 ' code is recorded on both branches.
-                If response.ReturnCode = 0 Then
+                If response.ReturnCode = Provider.ReturnCodes.NoError Then
                     'no errors were encountered - so turn the returned parameters back into the type that our client is expecting
                     parameters = ConvertFromProviderParams(response.NamedParams)
                     m_intExecSPReturnCode = response.SPReturnCode
@@ -317,7 +317,7 @@ Partial Public Class DCEngine
                     If InitProvider() = False Then Return False
 
                     Dim response As Provider.Response = m_dataProvider.GetList(m_ConnectionInfo.ProviderInfo, sqlStatement)
-                    If response.ReturnCode = 0 Then
+                    If response.ReturnCode = Provider.ReturnCodes.NoError Then
                         ' A ReturnCode of 0 without a result table still falls through to the
                         ' error handling below. A missing table raises an exception, which is
                         ' logged by the general catch.

@@ -138,7 +138,7 @@ Partial Public Class DCEngine
                 strProcessedError = sqlErr.Message
             End If
 
-            strError = Chr(9) & "Error: " & strProcessedError & ControlChars.NewLine & Chr(9) & "Procedure: " & sqlErr.Procedure & ControlChars.NewLine & Chr(9) & "Line: " & CStr(sqlErr.LineNumber) & ", Class: " & CStr(sqlErr.Class) & ", State: " & CStr(sqlErr.State) & "----"
+            strError = ControlChars.Tab & "Error: " & strProcessedError & ControlChars.NewLine & ControlChars.Tab & "Procedure: " & sqlErr.Procedure & ControlChars.NewLine & ControlChars.Tab & "Line: " & CStr(sqlErr.LineNumber) & ", Class: " & CStr(sqlErr.Class) & ", State: " & CStr(sqlErr.State) & "----"
             ' The SQL error number is logged here, where the other log calls pass 0.
             m_logError.Add(ERR_SOURCE, METHOD, CStr(sqlErr.Number), strError)
 
@@ -226,7 +226,7 @@ Partial Public Class DCEngine
                 Dim providerResponse As Response = m_dataProvider.GetList(m_ConnectionInfo.ProviderInfo, SQLString)
                 ' Tables.Item(0) throws on an empty table collection rather than returning
                 ' Nothing. That case ends up in the Catch below and returns False.
-                If providerResponse.ReturnCode = 0 AndAlso providerResponse.ReturnData IsNot Nothing AndAlso providerResponse.ReturnData.Tables.Item(0) IsNot Nothing Then
+                If providerResponse.ReturnCode = ReturnCodes.NoError AndAlso providerResponse.ReturnData IsNot Nothing AndAlso providerResponse.ReturnData.Tables.Item(0) IsNot Nothing Then
                     m_dataTable = providerResponse.ReturnData.Tables(0)
                     ' Only a successful provider result is cached on this path.
                     SetCacheValue("OpenResultSet", SQLString, cacheProfile, m_dataTable)

@@ -162,10 +162,10 @@ Partial Public Class DCEngine
             If IsNumeric(v) AndAlso Integer.Parse(v) = 1 Then
                 ' A transaction begun with BeginTransaction is gone too, so its handle is dropped.
                 m_sqlTXN = Nothing
-                m_logError.Add(ERR_SOURCE, NameOf(RollbackOpenTransaction), 0, vbCr & vbLf & "The SP execution finished leaving an open transaction state which was rolled back.")
+                m_logError.Add(ERR_SOURCE, NameOf(RollbackOpenTransaction), 0, vbCrLf & "The SP execution finished leaving an open transaction state which was rolled back.")
             End If
         Catch ex As Exception
-            m_logError.Add(ERR_SOURCE, NameOf(RollbackOpenTransaction), 0, vbCr & vbLf & "A failure occured while trying to cleanup the SP transaction state. The connection might be left in an active open transaction state." & vbCr & vbLf & "Exception: " & ex.Message)
+            m_logError.Add(ERR_SOURCE, NameOf(RollbackOpenTransaction), 0, vbCrLf & "A failure occured while trying to cleanup the SP transaction state. The connection might be left in an active open transaction state." & vbCrLf & "Exception: " & ex.Message)
         End Try
     End Sub
 

@@ -46,7 +46,7 @@ Partial Public Class DCEngine
                     SQLStatement)
 
                 ' Only a zero ReturnCode is cached. Error responses are never stored.
-                If resp.ReturnCode = 0 Then
+                If resp.ReturnCode = ReturnCodes.NoError Then
                     'success                    
                     SetCacheValue("GetValue", SQLStatement, cacheProfile, resp.ScalarValue)
                     Return resp.ScalarValue
@@ -270,7 +270,7 @@ Partial Public Class DCEngine
                 ' ReturnCode 0 alone is not taken as success; a DataSet is also required. If
                 ' ReturnData has no tables, Tables(0) throws and the general catch logs it and
                 ' returns Nothing.
-                If resp.ReturnCode = 0 AndAlso Not resp.ReturnData Is Nothing AndAlso Not resp.ReturnData.Tables(0) Is Nothing Then
+                If resp.ReturnCode = ReturnCodes.NoError AndAlso Not resp.ReturnData Is Nothing AndAlso Not resp.ReturnData.Tables(0) Is Nothing Then
                     'success
                     'want to turn returned dataset into an IDcDataReader internally (normally we'd use a IDCList)
 

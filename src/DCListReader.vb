@@ -263,11 +263,11 @@ Friend Class DCListReader
 
     'Implements IDataRecord.GetChar
     Public Function GetChar(ByVal columnIndex As Integer) As Char Implements IDataRecord.GetChar
-        ' Convert.ToChar(0) is the character with code 0, used as the null default.
-        Return CChar(m_DCList.FieldValueNoNull(columnIndex, Convert.ToChar(0)))
+        ' The character with code 0 is the null default.
+        Return CChar(m_DCList.FieldValueNoNull(columnIndex, ControlChars.NullChar))
     End Function
     Public Function GetChar(ByVal columnName As String) As Char Implements IDCDataReader.GetChar
-        Return GetChar(columnName, Convert.ToChar(0))
+        Return GetChar(columnName, ControlChars.NullChar)
     End Function
     Public Function GetChar(ByVal columnIndex As Integer, ByVal valueIfNull As Char) As Char Implements IDCDataReader.GetChar
         Return CChar(m_DCList.FieldValueNoNull(columnIndex, valueIfNull))
