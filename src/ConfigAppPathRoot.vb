@@ -333,13 +333,7 @@ Friend Class ConfigAzure
                           ByVal setting As String, _
                           ByVal defaultValue As String) As String Implements IConfigProvider.GetIniSetting
 
-        ' Both branches return defaultValue, so a Nothing default comes back as Nothing.
-        Dim cachedValue As String = defaultValue
-        If IsNothing(cachedValue) Then
-            Return defaultValue
-        Else
-            Return cachedValue
-        End If
+        Return defaultValue
     End Function
 
     ''' -----------------------------------------------------------------------------

@@ -204,8 +204,6 @@ Friend Class ConfigBase
 
     Friend Overridable Function SetIniSetting(ByVal appName As String, ByVal section As String, ByVal setting As String, ByVal value As String, ByVal fileName As String) As Boolean
 
-        Dim returnValue As Boolean
-
         If (String.IsNullOrEmpty(fileName)) Then
             Return False
         End If
@@ -228,8 +226,7 @@ Friend Class ConfigBase
         Catch
             Return False
         End Try
-        returnValue = True
-        Return returnValue
+        Return True
     End Function
 
     Private Function IConfigProvider_SetIniSetting(ByVal appName As String, ByVal section As String, ByVal setting As String, ByVal value As String, ByVal fileName As String) As Boolean Implements IConfigProvider.SetIniSetting
@@ -943,9 +940,7 @@ Friend Class ConfigBase
     End Function
 
     Protected Overridable Function GetLogicalDrives() As System.IO.DriveInfo()
-        Dim drives() As System.IO.DriveInfo
-        drives = System.IO.DriveInfo.GetDrives()
-        Return drives
+        Return System.IO.DriveInfo.GetDrives()
     End Function
 
     Private Shared Function ProbeCalrevelDirectory(ByVal fileName As String, _

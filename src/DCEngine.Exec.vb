@@ -54,9 +54,7 @@ Partial Public Class DCEngine
                 If m_ConnectionInfo.ConnectionString = "" Then
 
                     If Not InitDefaultConnectionSettings() Then
-                        ' Nothing converts to 0 for a Short return, the same as the other failure
-                        ' returns.
-                        Return Nothing
+                        Return 0
                     End If
 
                     DropCNN()
@@ -228,9 +226,7 @@ Partial Public Class DCEngine
                 objCMD = InitCMD(CommandType.Text)
 
                 If objCMD Is Nothing Then
-                    ' Nothing converts to False for a Boolean return.
-                    Exec = Nothing
-                    Exit Function
+                    Return False
                 End If
 
                 Try

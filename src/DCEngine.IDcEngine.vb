@@ -457,7 +457,7 @@ Partial Public Class DCEngine
     End Function
 
     Private Function IDcEngine_GetValueNoNull(ByVal parameterisedQuery As DCParameterisedQuery, valueIfNull As Object) As Object Implements IDcEngine.GetValueNoNull
-        Dim anyRowsAffected As Boolean
+        Dim querySucceeded As Boolean
         Dim result As Object
 
         If m_ConnectionInfo.UseProvider Then
@@ -470,11 +470,9 @@ Partial Public Class DCEngine
         ' through the parameters of that query object into our executing SqlCommand object
 
         result = valueIfNull
-        ' The Boolean reports whether the query executed without an exception, not whether any
-        ' rows came back.
-        anyRowsAffected = ExecuteParameterisedQuery(parameterisedQuery, "GetValueNoNull", Sub(command) result = command.GetValueNoNull(valueIfNull))
+        querySucceeded = ExecuteParameterisedQuery(parameterisedQuery, "GetValueNoNull", Sub(command) result = command.GetValueNoNull(valueIfNull))
 
-        If anyRowsAffected Then
+        If querySucceeded Then
             ' We've got a valid result, so return it...
             Return result
         Else

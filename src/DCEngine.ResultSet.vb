@@ -155,13 +155,10 @@ Partial Public Class DCEngine
 
         m_logError.Add(ERR_SOURCE, METHOD, 0, "Unexpected or Failed Return from Data Provider: " & r.ReturnCode)
 
-        Dim retValues As Type = Nothing
-        retValues = GetType(ErrorType)
-
         For Each re In r.Errors
             ' GetName returns Nothing for a value not defined in ErrorType, which shows as an
             ' empty type name.
-            m_logError.Add(ERR_SOURCE, METHOD, 0, "Provider Error: Type: " & [Enum].GetName(retValues, re.ErrorType) & ". SQLErrorNumber: " & re.SQLErrorNumber & ". Message: " & re.Message)
+            m_logError.Add(ERR_SOURCE, METHOD, 0, "Provider Error: Type: " & [Enum].GetName(GetType(ErrorType), re.ErrorType) & ". SQLErrorNumber: " & re.SQLErrorNumber & ". Message: " & re.Message)
         Next
 
         ' Remote logging
@@ -272,7 +269,7 @@ Partial Public Class DCEngine
             ResetErrors(False)
 
             If IsResultSetLoaded("ResultsNumCols") = False Then
-                Return CShort(0)
+                Return 0
             Else
                 ' CShort overflows above 32767 columns. The Catch then returns 0.
                 Return CShort(m_dataTable.Columns.Count)
@@ -280,7 +277,7 @@ Partial Public Class DCEngine
         Catch ex As Exception
             m_logError.Add(ERR_SOURCE, "ResultsNumCols", 0, ex.Message)
             m_logError.Clear()
-            Return CShort(0)
+            Return 0
         End Try
     End Function
 
@@ -292,7 +289,7 @@ Partial Public Class DCEngine
             If IsResultSetLoaded("ResultsColName") = False Then
                 Return ""
             Else
-                Return CStr(m_dataTable.Columns(ColumnNo).ColumnName)
+                Return m_dataTable.Columns(ColumnNo).ColumnName
             End If
         Catch ex As Exception
             m_logError.Add(ERR_SOURCE, "ResultsColName", 0, ex.Message)
@@ -331,7 +328,7 @@ Partial Public Class DCEngine
             If IsResultSetLoaded("ResultsColType") = False Then
                 Return ""
             Else
-                Return CStr(m_dataTable.Columns(ColumnNo).DataType.ToString)
+                Return m_dataTable.Columns(ColumnNo).DataType.ToString
             End If
         Catch ex As Exception
             m_logError.Add(ERR_SOURCE, "ResultsColType", 0, ex.Message)

@@ -320,8 +320,7 @@ Partial Public Class DCEngine
                 ' ConnectionTimeout is in seconds and the wait is in milliseconds, so 15 becomes
                 ' 15000. If Open does not finish in time, ConnectionTimeoutException sends control
                 ' to its own catch below.
-                If PerformOperationWithTimeout(m_ConnectionInfo.ConnectionTimeout * 1000, Sub() cnnSQL.Open()) Then
-                Else
+                If Not PerformOperationWithTimeout(m_ConnectionInfo.ConnectionTimeout * 1000, Sub() cnnSQL.Open()) Then
                     Throw New ConnectionTimeoutException
                 End If
 
