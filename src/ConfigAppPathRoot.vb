@@ -136,13 +136,13 @@ Friend Class ConfigProgFiles
 
         ' Parent is Nothing when the application path is a drive root, which is why the IsNot
         ' Nothing test comes first.
-        Dim configDriveInfo As DirectoryInfo = New DirectoryInfo(configPath).Parent
+        Dim parentFolder As DirectoryInfo = New DirectoryInfo(configPath).Parent
 
         ' The name test ignores case, so an application in ...\CALREVEL\Bin resolves to the
         ' ...\CALREVEL\ folder above it.
-        If configDriveInfo IsNot Nothing AndAlso
-                 configDriveInfo.Name.ToLower = "calrevel" Then
-            Return IOUtils.AppendFolderSeparator(configDriveInfo.FullName)
+        If parentFolder IsNot Nothing AndAlso
+                 parentFolder.Name.ToLower = "calrevel" Then
+            Return IOUtils.AppendFolderSeparator(parentFolder.FullName)
         Else
             Dim calrevelRootPath As String
             calrevelRootPath = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "Calrevel")
@@ -873,22 +873,22 @@ Friend Class ConfigUser
             appInfo = appInfo.Split("=")(1).Trim
 
             ' Copy the Calrevel Local Control file into the user's Control folder
-            Dim calrevelControlFolderName As String
-            calrevelControlFolderName = GetCalrevelRootPath(False, False)
-            calrevelControlFolderName = IO.Path.Combine(calrevelControlFolderName, "Control\LocalControl.ini")
+            Dim calrevelControlFileName As String
+            calrevelControlFileName = GetCalrevelRootPath(False, False)
+            calrevelControlFileName = IO.Path.Combine(calrevelControlFileName, "Control\LocalControl.ini")
 
-            If Not System.IO.File.Exists(calrevelControlFolderName) Then Return False
+            If Not System.IO.File.Exists(calrevelControlFileName) Then Return False
             ' The user's file is replaced by a fresh copy of the shared LocalControl.ini each
             ' time. Earlier edits in it are lost, and only the one key below is then changed.
-            System.IO.File.Copy(calrevelControlFolderName, userdirPath, True)
+            System.IO.File.Copy(calrevelControlFileName, userdirPath, True)
 
             ' Only reset that specific setting.
-            Dim section As String
+            Dim settingName As String
             ' This is the key name inside section CONTROL. It must match the name
             ' GetDBControlFolderName reads.
-            section = String.Concat("DBCONTROLFOLDER_", dbType.Trim().ToUpper(CultureInfo.InvariantCulture))
+            settingName = String.Concat("DBCONTROLFOLDER_", dbType.Trim().ToUpper(CultureInfo.InvariantCulture))
 
-            Return SetIniSetting("", "CONTROL", section, CType(appInfo, String), userdirPath)
+            Return SetIniSetting("", "CONTROL", settingName, CType(appInfo, String), userdirPath)
 
         Catch ex As Exception
             ' Log Unexpected Exception.

@@ -186,16 +186,16 @@ Friend Class ConfigBase
     End Sub
 
     Friend Overridable Function SetIniSetting(ByVal appName As String, ByVal section As String, ByVal setting As String, ByVal value As String) As Boolean
-        Dim m_ConfigDB As String = ""
+        Dim iniFileName As String = ""
 
-        m_ConfigDB = GetIniFileName(appName)
+        iniFileName = GetIniFileName(appName)
         'here added for new ini and cfg files
-        If (m_ConfigDB = "") Then
+        If (iniFileName = "") Then
             Return False
-        ElseIf Not System.IO.File.Exists(m_ConfigDB) Then
+        ElseIf Not System.IO.File.Exists(iniFileName) Then
             Return False
         End If
-        Return SetIniSetting(appName, section, setting, value, m_ConfigDB)
+        Return SetIniSetting(appName, section, setting, value, iniFileName)
     End Function
 
     Private Function IConfigProvider_SetIniSetting(ByVal appName As String, ByVal section As String, ByVal setting As String, ByVal value As String) As Boolean Implements IConfigProvider.SetIniSetting
@@ -1267,14 +1267,14 @@ Friend Class ConfigBase
         ' Otherwise no logging occurs
 
         Dim lLBoundMsg As Integer
-        Dim lBUboundMsg As Integer
-        Dim comEventLogObj As System.Diagnostics.EventLog = Nothing
+        Dim lUBoundMsg As Integer
+        Dim eventLog As System.Diagnostics.EventLog = Nothing
         Dim entryMessage As String
 
         Try
             ' Continue only if we can access the event log
-            comEventLogObj = CType(GetEventLog(), System.Diagnostics.EventLog)
-            If (comEventLogObj Is Nothing) Then
+            eventLog = CType(GetEventLog(), System.Diagnostics.EventLog)
+            If (eventLog Is Nothing) Then
                 Exit Try
             End If
 
@@ -1285,23 +1285,23 @@ Friend Class ConfigBase
 
             'If there is an entry message, then take it out of the array and write it as an error.  
             If Not IsNothing(messageArray) AndAlso IsArray(messageArray) Then
-                comEventLogObj.WriteEntry(entryMessage, System.Diagnostics.EventLogEntryType.[Error])
+                eventLog.WriteEntry(entryMessage, System.Diagnostics.EventLogEntryType.[Error])
 
                 lLBoundMsg = LBound(messageArray)
-                lBUboundMsg = UBound(messageArray)
-                For lIndex As Integer = lLBoundMsg To lBUboundMsg
+                lUBoundMsg = UBound(messageArray)
+                For lIndex As Integer = lLBoundMsg To lUBoundMsg
                     If (messageArray(lIndex) IsNot Nothing) Then
-                        comEventLogObj.WriteEntry(messageArray(lIndex).ToString(), System.Diagnostics.EventLogEntryType.Error)
+                        eventLog.WriteEntry(messageArray(lIndex).ToString(), System.Diagnostics.EventLogEntryType.Error)
                     End If
                 Next lIndex
             Else
-                comEventLogObj.WriteEntry(entryMessage & Environment.NewLine & message, System.Diagnostics.EventLogEntryType.[Error])
+                eventLog.WriteEntry(entryMessage & Environment.NewLine & message, System.Diagnostics.EventLogEntryType.[Error])
             End If
 
         Catch ex As System.Exception
             ' Continue the over-arching error handling and do nothing here
         Finally
-            If comEventLogObj IsNot Nothing Then comEventLogObj.Close()
+            If eventLog IsNot Nothing Then eventLog.Close()
         End Try
 
     End Sub

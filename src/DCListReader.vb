@@ -394,18 +394,18 @@ Friend Class DCListReader
     Public Function GetChars(ByVal columnIndex As Integer, ByVal fieldOffset As Long, ByVal buffer() As Char, ByVal bufferOffset As Integer, ByVal length As Integer) As Long Implements IDataRecord.GetChars
         Dim readFrom As Char()
         Dim fromStart As Integer
-        Dim bytesToCopy As Integer
-        Dim byteIndex As Integer
+        Dim charsToCopy As Integer
+        Dim charIndex As Integer
 
         ' The copying rule is the same as for GetBytes, counted in characters.
         readFrom = CType(m_DCList.FieldValueNoNull(columnIndex, Nothing), Char())
         If Not readFrom Is Nothing Then
             fromStart = CType(fieldOffset, Integer)
-            bytesToCopy = Math.Min(Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset), length)
-            For byteIndex = 0 To bytesToCopy - 1
-                buffer(bufferOffset + byteIndex) = readFrom(fromStart + byteIndex)
-            Next byteIndex
-            Return bytesToCopy
+            charsToCopy = Math.Min(Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset), length)
+            For charIndex = 0 To charsToCopy - 1
+                buffer(bufferOffset + charIndex) = readFrom(fromStart + charIndex)
+            Next charIndex
+            Return charsToCopy
         Else
             Return (0)
         End If
@@ -416,17 +416,17 @@ Friend Class DCListReader
         Try
             Dim readFrom As Char()
             Dim fromStart As Integer
-            Dim bytesToCopy As Integer
-            Dim byteIndex As Integer
+            Dim charsToCopy As Integer
+            Dim charIndex As Integer
 
             readFrom = CType(m_DCList.FieldValueNoNull(columnName, Nothing), Char())
             If Not readFrom Is Nothing Then
                 fromStart = CType(fieldOffset, Integer)
-                bytesToCopy = Math.Min(Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset), length)
-                For byteIndex = 0 To bytesToCopy - 1
-                    buffer(bufferOffset + byteIndex) = readFrom(fromStart + byteIndex)
-                Next byteIndex
-                Return bytesToCopy
+                charsToCopy = Math.Min(Math.Min(readFrom.Length - fromStart, buffer.Length - bufferOffset), length)
+                For charIndex = 0 To charsToCopy - 1
+                    buffer(bufferOffset + charIndex) = readFrom(fromStart + charIndex)
+                Next charIndex
+                Return charsToCopy
             Else
                 Return (0)
             End If

@@ -30,8 +30,8 @@ Friend Class PCICardMasker
         input = " " & input & " "
 
         ' We also remove the padding before return
-        Dim call1 As String = _cardMatchRegex.Replace(input, AddressOf SixDotFourReplacement)
-        Return call1.Substring(1, call1.Length - 2)
+        Dim masked As String = _cardMatchRegex.Replace(input, AddressOf SixDotFourReplacement)
+        Return masked.Substring(1, masked.Length - 2)
 
     End Function
 

@@ -131,44 +131,44 @@ Public Class SQLBaseBuilder
     ''' </summary>
     Public Function FieldList() As String
         Dim blnFirstStatement As Boolean = True
-        Dim strWhereList As String = ""
+        Dim strFieldList As String = ""
 
         For Each objField As FieldValues In Me.m_FieldList
             If blnFirstStatement = False Then
-                strWhereList = strWhereList & ","
+                strFieldList = strFieldList & ","
             End If
-            strWhereList = strWhereList & objField.strFieldName
+            strFieldList = strFieldList & objField.strFieldName
             blnFirstStatement = False
         Next
-        Return (strWhereList)
+        Return (strFieldList)
     End Function
     Public Function ValueList() As String
         Dim blnFirstStatement As Boolean = True
-        Dim strWhereList As String = ""
+        Dim strValueList As String = ""
 
         For Each objField As FieldValues In Me.m_FieldList
             If blnFirstStatement = False Then
-                strWhereList = strWhereList & ","
+                strValueList = strValueList & ","
             End If
-            strWhereList = strWhereList & objField.strValue
+            strValueList = strValueList & objField.strValue
             blnFirstStatement = False
         Next
-        Return (strWhereList)
+        Return (strValueList)
     End Function
     ''' <summary>
     ''' Two fields give "A = 1,B = 2". An empty list gives "".
     ''' </summary>
     Public Function ValuePairList() As String
         Dim blnFirstStatement As Boolean = True
-        Dim strWhereList As String = ""
+        Dim strValuePairList As String = ""
 
         For Each objField As FieldValues In Me.m_FieldList
             If blnFirstStatement = False Then
-                strWhereList = strWhereList & ","
+                strValuePairList = strValuePairList & ","
             End If
-            strWhereList = strWhereList & objField.strFieldName & " = " & objField.strValue
+            strValuePairList = strValuePairList & objField.strFieldName & " = " & objField.strValue
             blnFirstStatement = False
         Next
-        Return (strWhereList)
+        Return (strValuePairList)
     End Function
 End Class

@@ -70,27 +70,23 @@ Friend NotInheritable Class VDFUtils
 
         Dim tempString As String
         Dim tempStringH As String
-        Dim Sdecrypt As String
-        Dim Is_ As Integer
+        Dim position As Integer
 
         tempString = ""
         tempStringH = ""
-        Is_ = 0
-        Sdecrypt = ""
+        position = 0
 
         If Len(encryptedData) > 1 Then
-            Is_ = 1
+            position = 1
             Do
-                tempStringH = "&H" & Mid(encryptedData, Is_, 2).TrimEnd({})
+                tempStringH = "&H" & Mid(encryptedData, position, 2).TrimEnd({})
                 tempString = tempString & Chr(CInt(tempStringH))
-                Is_ = Is_ + 2
-            Loop While Is_ < Len(encryptedData)
+                position = position + 2
+            Loop While position < Len(encryptedData)
 
         End If
 
-        Sdecrypt = Decrypt(tempString)
-
-        Return Sdecrypt
+        Return Decrypt(tempString)
 
     End Function
 
@@ -180,47 +176,47 @@ Friend NotInheritable Class VDFUtils
             Return False
         End If
 
-        Dim tempData, Left, Ltrm, Rtrm As String
-        Dim xis, eqpos As Integer
+        Dim tempData, separator, name, value As String
+        Dim separatorPos, equalsPos As Integer
 
-        Left = Microsoft.VisualBasic.Left(inputData, 1)
+        separator = Microsoft.VisualBasic.Left(inputData, 1)
         tempData = Mid(inputData, 2)
 
-        xis = InStr(1, tempData, Left)
-        eqpos = InStr(1, tempData, "=")
+        separatorPos = InStr(1, tempData, separator)
+        equalsPos = InStr(1, tempData, "=")
 
         Do
 
-            If eqpos > 0 Then
-                Ltrm = Mid(tempData, 1, eqpos - 1)
-                Rtrm = Mid(tempData, eqpos + 1, xis - eqpos - 1)
+            If equalsPos > 0 Then
+                name = Mid(tempData, 1, equalsPos - 1)
+                value = Mid(tempData, equalsPos + 1, separatorPos - equalsPos - 1)
 
-                Select Case Ltrm
+                Select Case name
 
                     Case "S"
-                        dbServer = Rtrm
+                        dbServer = value
 
                     Case "P"
-                        dbPassword = Rtrm
+                        dbPassword = value
 
                     Case "D"
-                        dbName = Rtrm
+                        dbName = value
 
                     Case "U"
-                        dbUser = Rtrm
+                        dbUser = value
 
                     Case "R"
-                        dbProvider = Rtrm
+                        dbProvider = value
 
                     Case "I"
-                        integratedSecurity = (Rtrm = "Y")
+                        integratedSecurity = (value = "Y")
 
                 End Select
             End If
-            tempData = Mid(tempData, xis + 1)
-            xis = InStr(1, tempData, Left)
-            eqpos = InStr(1, tempData, "=")
-        Loop While xis > 0
+            tempData = Mid(tempData, separatorPos + 1)
+            separatorPos = InStr(1, tempData, separator)
+            equalsPos = InStr(1, tempData, "=")
+        Loop While separatorPos > 0
 
         Return True
 
@@ -255,10 +251,10 @@ Friend NotInheritable Class VDFUtils
 
     Friend Shared Function WriteConfig(ByVal appName As String, ByVal inputData As String, ByVal overrideFile As String) As Boolean
 
-        Dim tempData, Left As String
-        Dim xis, eqpos As Integer
+        Dim tempData, separator As String
+        Dim separatorPos, equalsPos As Integer
 
-        Dim binR As BinaryWriter = Nothing
+        Dim binW As BinaryWriter = Nothing
         Dim data As ConfigInfo
         Dim vdfName As String = String.Empty
 
@@ -269,11 +265,11 @@ Friend NotInheritable Class VDFUtils
                 Return False
             End If
 
-            Left = Microsoft.VisualBasic.Left(inputData, 1)
+            separator = Microsoft.VisualBasic.Left(inputData, 1)
             tempData = Mid(inputData, 2)
 
-            xis = InStr(1, tempData, Left)
-            eqpos = InStr(1, tempData, "=")
+            separatorPos = InStr(1, tempData, separator)
+            equalsPos = InStr(1, tempData, "=")
 
             ' [BUG 3627] We need to override the filename and see if the file exists in case of multi-language settings.
             If overrideFile = "" Then
@@ -292,42 +288,42 @@ Friend NotInheritable Class VDFUtils
                 fs.Close()
             End If
 
-            binR = New BinaryWriter(IO.File.Open(vdfName, FileMode.OpenOrCreate, IO.FileAccess.Write, IO.FileShare.Read))
+            binW = New BinaryWriter(IO.File.Open(vdfName, FileMode.OpenOrCreate, IO.FileAccess.Write, IO.FileShare.Read))
 
             ' Now, load data from string to memory structure
             Do
 
-                If eqpos > 0 Then
+                If equalsPos > 0 Then
 
                     Dim dName, dValue As String
 
-                    dName = Mid(tempData, 1, eqpos - 1)
-                    dValue = Mid(tempData, eqpos + 1, xis - eqpos - 1)
+                    dName = Mid(tempData, 1, equalsPos - 1)
+                    dValue = Mid(tempData, equalsPos + 1, separatorPos - equalsPos - 1)
 
                     data = Nothing
 
                     data.Name = Encrypt(dName)
                     data.Value = Encrypt(dValue)
 
-                    binR.Write(CShort(data.Name.Length))
-                    binR.Write(data.Name.ToCharArray)
-                    binR.Write(CShort(data.Value.Length))
-                    binR.Write(data.Value.ToCharArray)
+                    binW.Write(CShort(data.Name.Length))
+                    binW.Write(data.Name.ToCharArray)
+                    binW.Write(CShort(data.Value.Length))
+                    binW.Write(data.Value.ToCharArray)
 
                 End If
 
-                tempData = Mid(tempData, xis + 1)
-                xis = InStr(1, tempData, Left)
-                eqpos = InStr(1, tempData, "=")
+                tempData = Mid(tempData, separatorPos + 1)
+                separatorPos = InStr(1, tempData, separator)
+                equalsPos = InStr(1, tempData, "=")
 
-            Loop While xis > 0
+            Loop While separatorPos > 0
 
             Return True
 
         Finally
-            If binR IsNot Nothing Then
-                binR.Flush()
-                binR.Close()
+            If binW IsNot Nothing Then
+                binW.Flush()
+                binW.Close()
             End If
         End Try
 
