@@ -1,5 +1,3 @@
-Imports visDataProvider
-
 Friend Class ConfigBase
     Implements IConfigProvider
 

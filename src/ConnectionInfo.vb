@@ -1,4 +1,3 @@
-Imports Calrevel.Providers
 Imports Calrevel.Data.Provider
 
 ''' <summary>
@@ -6,19 +5,19 @@ Imports Calrevel.Data.Provider
 ''' when set through these properties.
 ''' </summary>
 Public Class ConnectionInfo
-Implements ICloneable
+    Implements ICloneable
 
-''' <summary>
-''' The clone gets a copy of ProviderInfo as well, so a web service setter or a token on the
-''' clone does not change the original's provider.
-''' </summary>
-Function Clone() As Object Implements System.ICloneable.Clone
-Dim copy As ConnectionInfo = CType(Me.MemberwiseClone(), ConnectionInfo)
-copy.ProviderInfo = Me.ProviderInfo.Clone()
-Return copy
-End Function
+    ''' <summary>
+    ''' The clone gets a copy of ProviderInfo as well, so a web service setter or a token on the
+    ''' clone does not change the original's provider.
+    ''' </summary>
+    Function Clone() As Object Implements System.ICloneable.Clone
+        Dim copy As ConnectionInfo = CType(Me.MemberwiseClone(), ConnectionInfo)
+        copy.ProviderInfo = Me.ProviderInfo.Clone()
+        Return copy
+    End Function
 
-Private m_strConnectString As String = ""
+    Private m_strConnectString As String = ""
     Private m_strDBAppId As String = ""
     Private m_blnUseINI As Boolean = True
     Private m_blnUseWebService As Boolean = False
@@ -92,14 +91,14 @@ Private m_strConnectString As String = ""
             Me.ProviderInfo.EndpointAddress = Value
         End Set
     End Property
-Public Property WebServiceTimeout() As Int32
-Get
-Return m_intWebServiceTimeout
-End Get
-Set(ByVal Value As Int32)
-m_intWebServiceTimeout = Value
-Me.ProviderInfo.ServiceTimeout = Value
-End Set
+    Public Property WebServiceTimeout() As Int32
+        Get
+            Return m_intWebServiceTimeout
+        End Get
+        Set(ByVal Value As Int32)
+            m_intWebServiceTimeout = Value
+            Me.ProviderInfo.ServiceTimeout = Value
+        End Set
     End Property
     Public Property WebServiceEndpointServerId() As String
         Get
@@ -240,6 +239,6 @@ End Set
     End Property
 
 
-Friend Property ProviderInfo() As Provider.Info
+    Friend Property ProviderInfo() As Provider.Info
 
 End Class

@@ -7,7 +7,6 @@ Imports Calrevel.Data.caching
 Imports System.Reflection
 Imports Calrevel.Data.Provider
 Imports System.Timers
-Imports Calrevel.Data.Provider.Legacy
 Imports System.Net.NetworkInformation
 
 Partial Public Class DCEngine

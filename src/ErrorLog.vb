@@ -1,5 +1,3 @@
-Imports Calrevel.Data.vbServices.DataAccess
-
 ''' <summary>
 ''' Holds database errors until Clear, which writes them to the log, may show them on screen,
 ''' and keeps a short copy for LogCopy.
