@@ -357,7 +357,6 @@ Partial Public Class DCEngine
         Dim objTXN As SqlTransaction = Nothing
 
         Dim lngDeadlockRetryCount As Long = 0
-        Dim strSQLStatement_ForLog As New StringBuilder
 
         Dim sngStartTime As Single
         Dim sngNow As Single
