@@ -50,10 +50,10 @@ Public Class ErrorTraceCacheTests
             Assert.Equal(New List(Of Integer) From {208}, engine.DBErrorNumbers)
             Assert.False(engine.Exec("UPDATE " & table & " SET Card = '5555555555554444 4111111111111111'"))
         End Using
-        Dim logText As String = IO.File.ReadAllText(IO.Path.Combine(Config.GetCalrevelLogPath(), "visDBEngine.log"))
-        Dim entry As String = logText.Substring(logText.IndexOf(table))
-        Assert.Contains("'411111xxxxxx1111'", entry)
-        Assert.Contains("'555555xxxxxx4444 411111xxxxxx1111'", entry)
+        ' The log is archived once it outgrows its limit, which may fall between the two entries.
+        Dim logText As String = String.Concat(IO.Directory.GetFiles(Config.GetCalrevelLogPath(), "visDBEngine*.log").Select(AddressOf IO.File.ReadAllText))
+        Assert.Contains(table & " SET Card = '411111xxxxxx1111'", logText)
+        Assert.Contains(table & " SET Card = '555555xxxxxx4444 411111xxxxxx1111'", logText)
         Assert.DoesNotContain("4111111111111111", logText)
     End Sub
 
